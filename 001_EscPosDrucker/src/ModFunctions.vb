@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.IO.File
 Imports System.Text
 Imports System.Runtime.InteropServices
 
@@ -104,7 +103,7 @@ Public Module ModFunctions
             Next i
 
             For i = 1 To p
-                Mid$(StrCryptReturn, i, 1) = Chr$(Temp(i))
+                Mid$(StrCryptReturn, i, 1) = Chr(Temp(i))
             Next i
 
             ' CheckCrypt writes each byte as three decimal digits, e.g. byte 7 becomes "007", so
@@ -131,7 +130,7 @@ Public Module ModFunctions
             Next i
 
             For i = 1 To p
-                Mid$(StrCryptReturn, i, 1) = Chr$(Temp(i))
+                Mid$(StrCryptReturn, i, 1) = Chr(Temp(i))
             Next i
             Return StrCryptReturn
         End If

@@ -824,4 +824,248 @@ Partial Public Module modPrint
 
     End Sub
 
+    ''' <summary>
+    ''' Prints the interim bill of table strTischNr: its open TBL_TEMP items, laid out as PrintFromBonNr
+    ''' lays out a receipt, with the in-house rate tpProdTax2. Nothing is paid yet, so there is no TSE
+    ''' block and no cash drawer. strPrinter names the DRUCKER key whose value "1", "2" or "3" picks the
+    ''' BonPrinter, KuechenPrinter or ThekePrinter settings.
+    ''' </summary>
+    Public Sub PrintZR(strTischNr As String, strPrinter As String)
+
+        ' An empty table number prints nothing.
+        If strTischNr = "" Then Exit Sub
+
+        Dim iZuatenPrint As Int32 = INI_ReadValueFromSettFile("GLOBAL", "ZutatenPrint", "")
+        Dim iBeilagenPrint As Int32 = INI_ReadValueFromSettFile("GLOBAL", "BeilagenPrint", "")
+        Dim iCombine As Int32 = INI_ReadValueFromSettFile("GLOBAL", "CombineZwischenrechnung", "")
+
+        Dim conny As OleDb.OleDbConnection = DBHelper.GetConnection()
+        Dim Rec As OleDb.OleDbDataReader
+        Dim Cmd As OleDb.OleDbCommand
+
+        Dim iEbeneID As Int32 = 0
+        Dim dMitarbeiter As Int32 = 0
+        Dim strKasse As String = "0"
+        Try
+            Cmd = New OleDb.OleDbCommand("SELECT EbeneID, PersonalID, KassenID FROM TBL_TISCHE WHERE TischNr = ?", conny)
+            Cmd.Parameters.AddWithValue("@TischNr", CInt(strTischNr))
+            conny.Open()
+            Rec = Cmd.ExecuteReader()
+            While Rec.Read
+                iEbeneID = IIf(IsDBNull(Rec("EbeneID")), 0, Rec("EbeneID"))
+                dMitarbeiter = IIf(IsDBNull(Rec("PersonalID")), 0, Rec("PersonalID"))
+                strKasse = IIf(IsDBNull(Rec("KassenID")), "0", Rec("KassenID"))
+            End While
+            conny.Close()
+        Catch ex As Exception
+            MessageBox.Show(Err.Description)
+        End Try
+
+        Dim strTische As String = BonTitleText(strTischNr, iEbeneID, 1)
+        Dim strBediener As String
+        If INI_ReadValueFromSettFile("GLOBAL", "BedienerName", "") = "1" Then
+            strBediener = setPersonalName(dMitarbeiter, 1, 1, strKasse)
+        Else
+            strBediener = dMitarbeiter
+        End If
+
+        ' Rate table as in PrintFromBonNr: column 1 holds the rate text, 3 the gross turnover.
+        Dim vWaren(11, 3) As String
+        Dim iDS As Int32 = 0
+        Try
+            Cmd = New OleDb.OleDbCommand("SELECT ID, tax, bez From TBL_TAX ORDER BY tax", conny)
+            conny.Open()
+            Rec = Cmd.ExecuteReader()
+            While Rec.Read
+                vWaren(iDS, 1) = IIf(IsDBNull(Rec("tax")), "0", Rec("tax"))
+                vWaren(iDS, 3) = "0"
+                iDS += 1
+            End While
+            conny.Close()
+        Catch ex As Exception
+            MessageBox.Show(Err.Description)
+        End Try
+
+        ' Columns as in PrintFromBonNr: ID, PLU or ZT/BL, Name, Menge, Preis, MwSt.
+        Dim lvReceiptList As New ListView
+        lvReceiptList.View = View.Details
+        For Each strSpalte As String In {"ID", "PLU", "Name", "Menge", "Preis", "MwSt."}
+            lvReceiptList.Columns.Add(strSpalte, 50, HorizontalAlignment.Left)
+        Next
+
+        ' Sorting by PLU, name and price puts equal items next to each other for merging.
+        Dim strSQL As String = "SELECT [ID], tpPLU, tpProdName, tpProdVol, tpProdPrice, tpProdTax2, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = ? ORDER BY " &
+            IIf(iCombine = 1, "tpPLU ASC, tpProdName ASC, tpProdPrice ASC", "[ID] ASC")
+        Dim lvArtikel As ListViewItem = Nothing
+        Dim strZutatenID As String = ""
+        Dim strBeilagenID As String = ""
+        Try
+            Cmd = New OleDb.OleDbCommand(strSQL, conny)
+            Cmd.Parameters.AddWithValue("@tpBonID", CInt(strTischNr))
+            conny.Open()
+            Rec = Cmd.ExecuteReader()
+            While Rec.Read
+                ' With CombineZwischenrechnung 1, a row equal in name, price, extras and sides to
+                ' the one before adds its quantity to that line.
+                If iCombine = 1 AndAlso lvArtikel IsNot Nothing AndAlso
+                        lvArtikel.SubItems(2).Text = Rec("tpProdName").ToString AndAlso
+                        lvArtikel.SubItems(4).Text = Rec("tpProdPrice").ToString AndAlso
+                        strZutatenID = Rec("tpZutaten").ToString AndAlso
+                        strBeilagenID = Rec("tpBeilage").ToString Then
+                    lvArtikel.SubItems(3).Text = CDbl(lvArtikel.SubItems(3).Text) + CDbl(Rec("tpProdVol").ToString)
+                Else
+                    lvArtikel = lvReceiptList.Items.Add(Rec("ID").ToString)
+                    lvArtikel.SubItems.Add(Rec("tpPLU").ToString)
+                    lvArtikel.SubItems.Add(Rec("tpProdName").ToString)
+                    lvArtikel.SubItems.Add(Rec("tpProdVol").ToString)
+                    lvArtikel.SubItems.Add(Rec("tpProdPrice").ToString)
+                    lvArtikel.SubItems.Add(Rec("tpProdTax2").ToString)
+
+                    strZutatenID = Rec("tpZutaten").ToString
+                    strBeilagenID = Rec("tpBeilage").ToString
+                    If strZutatenID <> "" Then
+                        For Each strZutat As String In Split(strZutatenID, ",")
+                            Dim lvitm As ListViewItem = lvReceiptList.Items.Add("")
+                            lvitm.SubItems.Add("ZT")
+                            lvitm.SubItems.Add(ZutatenFromID(Left(Trim(strZutat), 1), Mid(Trim(strZutat), 2)))
+                        Next
+                    End If
+                    If strBeilagenID <> "" Then
+                        For Each strBeilage As String In Split(strBeilagenID, "##")
+                            Dim lvitm As ListViewItem = lvReceiptList.Items.Add("")
+                            lvitm.SubItems.Add("BL")
+                            lvitm.SubItems.Add("BL: " & strBeilage)
+                        Next
+                    End If
+                End If
+            End While
+            conny.Close()
+        Catch ex As Exception
+            MessageBox.Show(Err.Description)
+        End Try
+
+        ' Printer settings of the profile, as in PrintFromBonNr; ThekePrinter takes BPInitializes.
+        Dim iProfil As Int32 = Array.IndexOf({"1", "2", "3"}, INI_ReadValueFromSettFile("DRUCKER", strPrinter, ""))
+        If iProfil < 0 Then Exit Sub
+        Dim strKurz As String = {"BP", "KP", "TP"}(iProfil)
+        Dim strDrucker As String = INI_ReadValueFromSettFile("DRUCKER", {"BonPrinter", "KuechenPrinter", "ThekePrinter"}(iProfil), "")
+        Dim strInitialize As String = INI_ReadValueFromSettFile("DRUCKER", {"BPInitializes", "KPInitializes", "BPInitializes"}(iProfil), "")
+        Dim strCutPaper As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Cutter", "")
+        Dim strFont As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Font", "")
+        Dim strTitleFont As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "TitleFont", "")
+        Dim strLineFeed As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Linefeed", "")
+        Dim strPapierText As Int32 = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Paper", "")
+
+        Dim iLine As Int32 = (strPapierText / 2) + 4
+        Dim strLine As String = New String("-", iLine)
+        Dim strLine2 As String = New String("=", iLine)
+        Dim strDSpace As String = New String(" ", 30)
+        Dim strBonWaehrungSm As String = INI_ReadValueFromSettFile("GLOBAL", "smCurrency", "")
+
+        Dim myEncoder As Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+        Dim strHeaderFont As Int32 = INI_ReadValueFromSettFile("BON", "BonHeaderFont", "")
+        Dim strInhaltFont As Int32 = INI_ReadValueFromSettFile("BON", "BonInhaltFont", "")
+        Dim strFooterFont As Int32 = INI_ReadValueFromSettFile("BON", "BonFooterFont", "")
+        Dim strBonHeaderFile As String = System.IO.File.ReadAllText(Application.StartupPath & "\" & INI_ReadValueFromSettFile("BON", "BonHeaderFile", ""), myEncoder)
+        Dim strBonFooterFile As String = System.IO.File.ReadAllText(Application.StartupPath & "\" & INI_ReadValueFromSettFile("BON", "BonFooterFile", ""), myEncoder)
+        ' ESC a takes 0 left, 1 centred, 2 right; the settings 1 and 2 are swapped as elsewhere.
+        Dim strHeaderNachher As Int32 = 0
+        Select Case CInt(INI_ReadValueFromSettFile("BON", "BonHeaderPosition", ""))
+            Case 1 : strHeaderNachher = 2
+            Case 2 : strHeaderNachher = 1
+        End Select
+        Dim strFooterNachher As Int32 = 0
+        Select Case CInt(INI_ReadValueFromSettFile("BON", "BonFooterPosition", ""))
+            Case 1 : strFooterNachher = 2
+            Case 2 : strFooterNachher = 1
+        End Select
+
+        Dim hPrinter As Long
+        If RawPrinterHelper.OpenPrinter(strDrucker, hPrinter, 0) = 0 Then Exit Sub
+
+        Dim di As New DOCINFO
+        di.pDocName = "AAAAAA"
+        RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
+        RawPrinterHelper.StartPagePrinter(hPrinter)
+
+        Dim sBuffer As String = changeChar(strInitialize)
+        sBuffer = sBuffer & Chr(27) & "=" & Chr(1)
+        sBuffer = sBuffer & Chr(27) & "a" & Chr(strHeaderNachher)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(strHeaderFont)
+        sBuffer = sBuffer & ConvertToZeichen(LTrim(strBonHeaderFile)) & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+        sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
+
+        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
+        sBuffer = sBuffer & ConvertToZeichen("Zwischenrechnung") & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+        If Trim(strTische) <> "" Then
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(strTische) & changeChar(strLineFeed)
+        End If
+        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(strInhaltFont)
+
+        Dim dGesamtSumme As Double = 0
+        For Each lvitm As ListViewItem In lvReceiptList.Items
+            Select Case lvitm.SubItems(1).Text
+                Case "DL"
+                Case "ZT"
+                    If iZuatenPrint = 1 Then sBuffer = sBuffer & "    " & ConvertToZeichen(lvitm.SubItems(2).Text) & changeChar(strLineFeed)
+                Case "BL"
+                    If iBeilagenPrint = 1 Then sBuffer = sBuffer & "    " & ConvertToZeichen(lvitm.SubItems(2).Text) & changeChar(strLineFeed)
+                Case "FRTEXT"
+                    sBuffer = sBuffer & "    " & ConvertToZeichen(lvitm.SubItems(2).Text) & changeChar(strLineFeed)
+                Case Else
+                    sBuffer = sBuffer & ConvertToZeichen(GetBonFormule(lvitm)) & changeChar(strLineFeed)
+                    Dim dMwStMenge As Double = lvitm.SubItems(4).Text * lvitm.SubItems(3).Text
+                    For j = 0 To UBound(vWaren)
+                        If vWaren(j, 1) = lvitm.SubItems(5).Text Then
+                            vWaren(j, 3) = CDbl(vWaren(j, 3)) + dMwStMenge
+                        End If
+                    Next
+                    dGesamtSumme = dGesamtSumme + dMwStMenge
+            End Select
+        Next
+
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
+        sBuffer = sBuffer & ConvertToZeichen("Gesamt") & " " & ConvertToZeichen(strBonWaehrungSm) & ": " & Format(dGesamtSumme, "#,##0.00;") & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+        sBuffer = sBuffer & strLine2 & changeChar(strLineFeed)
+
+        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
+        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+        sBuffer = sBuffer & ConvertToZeichen("MwSt.% |  Brutto  |  Netto  |   Steuer") & changeChar(strLineFeed)
+        For i = 0 To UBound(vWaren)
+            ' Net and tax are derived from the gross of each rate, as in PrintFromBonNr.
+            If vWaren(i, 3) <> 0 And vWaren(i, 1) <> 0 Then
+                sBuffer = sBuffer & Microsoft.VisualBasic.Right("    " & strDSpace & vWaren(i, 1), 5) & "% |"
+                sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)), "#,##0.00;"), 9) & " |"
+                sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), "#,##0.00;"), 8) & " |"
+                sBuffer = sBuffer & Microsoft.VisualBasic.Right("     " & strDSpace & Format(CDbl(vWaren(i, 3)) - Math.Round(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), 2), "#,##0.00;"), 8) & changeChar(strLineFeed)
+            End If
+        Next
+        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+
+        sBuffer = sBuffer & ConvertToZeichen("Datum") & " " & Date.Now.ToString("dd.MM.yyyy HH:mm:ss") & changeChar(strLineFeed)
+        sBuffer = sBuffer & ConvertToZeichen("Bediener:") & " " & ConvertToZeichen(strBediener) & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+
+        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+        sBuffer = sBuffer & Chr(27) & "a" & Chr(strFooterNachher)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(strFooterFont)
+        sBuffer = sBuffer & ConvertToZeichen(Trim(strBonFooterFile)) & changeChar(strLineFeed)
+        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+        sBuffer = sBuffer & changeChar(strCutPaper)
+
+        RawPrinterHelper.WritePrinter(hPrinter, sBuffer, Len(sBuffer), 0)
+        RawPrinterHelper.EndPagePrinter(hPrinter)
+        RawPrinterHelper.EndDocPrinter(hPrinter)
+        RawPrinterHelper.ClosePrinter(hPrinter)
+
+    End Sub
+
 End Module

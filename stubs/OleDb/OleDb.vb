@@ -8,7 +8,6 @@ Namespace System.Data.OleDb
         Implements IDisposable
 
         Private ReadOnly strFile As String
-        Private ReadOnly lstReader As New List(Of OleDbDataReader)
         Friend Sqlite As SqliteConnection
 
         Shared Sub New()
@@ -41,20 +40,12 @@ Namespace System.Data.OleDb
         End Sub
 
         Public Sub Close()
-            For Each reader In lstReader
-                reader.Close()
-            Next
-            lstReader.Clear()
             If Sqlite IsNot Nothing Then Sqlite.Close()
             Sqlite = Nothing
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Close()
-        End Sub
-
-        Friend Sub Track(ByVal reader As OleDbDataReader)
-            lstReader.Add(reader)
         End Sub
     End Class
 
@@ -108,9 +99,9 @@ Namespace System.Data.OleDb
         End Function
 
         Public Function ExecuteReader() As OleDbDataReader
-            Dim reader As New OleDbDataReader(Prepare().ExecuteReader())
-            objConnection.Track(reader)
-            Return reader
+            Using cmd As SqliteCommand = Prepare(), reader As SqliteDataReader = cmd.ExecuteReader()
+                Return New OleDbDataReader(reader)
+            End Using
         End Function
 
         Public Function ExecuteNonQuery() As Integer
@@ -134,19 +125,32 @@ Namespace System.Data.OleDb
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Holds the rows of the query, read at once: Jet keeps no lock for a reader that is left
+    ''' unread, where SQLite would keep the whole file locked.
+    ''' </summary>
     Public Class OleDbDataReader
-        Private ReadOnly objReader As SqliteDataReader
+        Private ReadOnly lstNames As New List(Of String)
+        Private ReadOnly lstRows As New List(Of Object())
+        Private iRow As Integer = -1
 
         Friend Sub New(ByVal reader As SqliteDataReader)
-            objReader = reader
+            For i As Integer = 0 To reader.FieldCount - 1
+                lstNames.Add(reader.GetName(i))
+            Next
+            While reader.Read()
+                Dim values(reader.FieldCount - 1) As Object
+                reader.GetValues(values)
+                lstRows.Add(values)
+            End While
         End Sub
 
         Public Function Read() As Boolean
-            Return objReader.Read()
+            iRow += 1
+            Return iRow < lstRows.Count
         End Function
 
         Public Sub Close()
-            If Not objReader.IsClosed Then objReader.Close()
         End Sub
 
         ''' <summary>
@@ -154,10 +158,9 @@ Namespace System.Data.OleDb
         ''' </summary>
         Default Public ReadOnly Property Item(ByVal name As String) As Object
             Get
-                For i As Integer = 0 To objReader.FieldCount - 1
-                    If String.Equals(objReader.GetName(i), name, StringComparison.OrdinalIgnoreCase) Then Return objReader.GetValue(i)
-                Next
-                Throw New IndexOutOfRangeException(name)
+                Dim i As Integer = lstNames.FindIndex(Function(n) String.Equals(n, name, StringComparison.OrdinalIgnoreCase))
+                If i < 0 Then Throw New IndexOutOfRangeException(name)
+                Return lstRows(iRow)(i)
             End Get
         End Property
     End Class

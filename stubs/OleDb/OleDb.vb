@@ -5,8 +5,6 @@
 Namespace System.Data.OleDb
 
     Public Class OleDbConnection
-        Implements IDisposable
-
         Private ReadOnly strFile As String
         Friend Sqlite As SqliteConnection
 
@@ -43,15 +41,9 @@ Namespace System.Data.OleDb
             If Sqlite IsNot Nothing Then Sqlite.Close()
             Sqlite = Nothing
         End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
-        End Sub
     End Class
 
     Public Class OleDbCommand
-        Implements IDisposable
-
         Private ReadOnly strSQL As String
         Private ReadOnly objConnection As OleDbConnection
 
@@ -110,7 +102,7 @@ Namespace System.Data.OleDb
             End Using
         End Function
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Dispose()
         End Sub
     End Class
 

@@ -62,16 +62,21 @@ namespace Lib.Tests
             {
                 Assert.Throws<Exception>(() => worm.Login(WormAccess.WormUserId.Admin, Unit.Bytes(timeAdminPin)));
                 Assert.Equal(4352, worm.Login2(WormAccess.WormUserId.TimeAdmin, Unit.Bytes(adminPin), out int remainRetries));
-                Assert.Equal(-1, remainRetries);
+                Assert.Equal(2, remainRetries);
                 Assert.Equal(0, worm.Login2(WormAccess.WormUserId.TimeAdmin, Unit.Bytes(timeAdminPin), out _));
 
-                Assert.Equal(4352, worm.ChangePin("99999", "11111", out _));
+                Assert.Equal(4352, worm.ChangePin("99999", "11111", out remainRetries));
+                Assert.Equal(1, remainRetries);
                 Assert.Equal(0, worm.ChangePin(adminPin, "11111", out _));
                 Assert.Equal(0, worm.Login2(WormAccess.WormUserId.Admin, Unit.Bytes("11111"), out _));
-                Assert.Equal(4352, worm.ChangePuk("000000", "222222", out _));
+                Assert.Equal(4352, worm.ChangePuk("000000", "222222", out remainRetries));
+                Assert.Equal(2, remainRetries);
                 Assert.Equal(0, worm.ChangePuk(puk, "222222", out _));
 
-                Assert.Equal(4352, worm.AdminUnblock(puk, "33333", out _));
+                Assert.Equal(4352, worm.AdminUnblock(puk, "33333", out remainRetries));
+                Assert.Equal(2, remainRetries);
+                Assert.Equal(4352, worm.UnblockTimeAdmin(puk, "44444", out remainRetries));
+                Assert.Equal(1, remainRetries);
                 Assert.Equal(0, worm.AdminUnblock("222222", "33333", out _));
                 Assert.Equal(0, worm.UnblockTimeAdmin("222222", "44444", out _));
                 Assert.Equal(0, worm.Login2(WormAccess.WormUserId.Admin, Unit.Bytes("33333"), out _));

@@ -23,7 +23,9 @@ namespace Lib
             try
             {
                 // Only the first character of drive is used, so "E:\" and "E" open the same
-                // device; an empty string throws and is reported as an error.
+                // device; an empty string throws and is reported as an error. An instance still
+                // open from an earlier Init is released first.
+                WormAccess?.Dispose();
                 WormAccess = new WormAccess(drive.ToCharArray()[0]);
             }
             catch (Exception exception)

@@ -253,9 +253,11 @@ namespace Lib
 
             int res = worm_tse_listRegisteredClients(worm_context, clientPtr);
             if (res != 0) {
+                Marshal.FreeHGlobal(clientPtr);
                 throw new WormException(res, $"Failed to worm_tse_listRegisteredClients: {res}");
             }
             Client clientResult = (Client) Marshal.PtrToStructure(clientPtr, typeof(Client));
+            Marshal.FreeHGlobal(clientPtr);
             return clientResult;
         }
 
@@ -291,6 +293,7 @@ namespace Lib
 			result = worm_getLogMessageCertificate(worm_context, publicKey, ref certificateLength);
 			if (result != 0)
 			{
+				Marshal.FreeHGlobal(publicKey);
 				throw new WormException(result, "Failed to get log message certificate, error: " + result.ToString());
 			}
 
@@ -380,7 +383,8 @@ namespace Lib
 			byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(puk);
 			byte[] newPukAsStr = System.Text.Encoding.ASCII.GetBytes(newPuk);
 
-			IntPtr remainRetries1 = IntPtr.Zero;
+			IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
+			Marshal.WriteInt32(remainRetries1, -1);
 			int result = worm_user_change_puk(worm_context, pukAsStr, pukAsStr.Length, newPukAsStr, newPukAsStr.Length, remainRetries1);
 			Logger.Info($"ChangePuk res: {result}");
 			if (result != 0) {
@@ -399,6 +403,7 @@ namespace Lib
 			{
 				remainRetries = -1;
 			}
+			Marshal.FreeHGlobal(remainRetries1);
 			return result;
         }
 
@@ -410,7 +415,8 @@ namespace Lib
             byte[] pinAsStr = System.Text.Encoding.ASCII.GetBytes(pin);
             byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = IntPtr.Zero;
+            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetries1, -1);
             int result = worm_user_change_pin(worm_context, WormUserId.Admin, pinAsStr, pinAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
             Logger.Info($"ChangePin res: {result}");
             if (result != 0)
@@ -432,6 +438,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
+            Marshal.FreeHGlobal(remainRetries1);
             return result;
         }
 
@@ -443,7 +450,8 @@ namespace Lib
             byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(adminPuk);
             byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = IntPtr.Zero;
+            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetries1, -1);
             int result = worm_user_unblock(worm_context, WormUserId.Admin, pukAsStr, pukAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
             Logger.Info($"AdminUnblock res: {result}");
             if (result != 0)
@@ -465,6 +473,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
+            Marshal.FreeHGlobal(remainRetries1);
             return result;
         }
 
@@ -477,7 +486,8 @@ namespace Lib
             byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(adminPuk);
             byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = IntPtr.Zero;
+            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetries1, -1);
             int result = worm_user_unblock(worm_context, WormUserId.TimeAdmin, pukAsStr, pukAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
             Logger.Info($"UnblockTimeAdmin res: {result}");
             if (result != 0)
@@ -499,6 +509,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
+            Marshal.FreeHGlobal(remainRetries1);
             return result;
         }
 
@@ -575,7 +586,8 @@ namespace Lib
 		/// </summary>
 		public int Login2(WormUserId id, byte[] PIN, out int remainRetries)
 		{
-            IntPtr remainRetries1 = IntPtr.Zero;
+            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetries1, -1);
             int result = worm_user_login(worm_context, id, PIN, PIN.Length, remainRetries1);
             Logger.Info($"Login res: {result}");
             if (result != 0)
@@ -597,6 +609,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
+            Marshal.FreeHGlobal(remainRetries1);
             return result;
         }
 

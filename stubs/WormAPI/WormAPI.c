@@ -48,7 +48,7 @@ typedef struct {
 
 typedef struct {
     unsigned char bytes[SECRET_SIZE];
-    int length;
+    int length, failures;
 } Secret;
 
 typedef struct Unit {
@@ -121,12 +121,26 @@ static int set_secret(Secret *s, const unsigned char *bytes, int length)
     if (!bytes || length <= 0 || length > SECRET_SIZE) return 0;
     memcpy(s->bytes, bytes, (size_t)length);
     s->length = length;
+    s->failures = 0;
     return 1;
 }
 
 static int same_secret(const Secret *s, const unsigned char *bytes, int length)
 {
     return bytes && length == s->length && memcmp(s->bytes, bytes, (size_t)length) == 0;
+}
+
+/* A wrong secret costs one of its three tries, and the tries left are told through remainingRetries;
+ * the right one gives them all back. */
+static int check_secret(Secret *s, const unsigned char *bytes, int length, int *remainingRetries)
+{
+    if (same_secret(s, bytes, length)) {
+        s->failures = 0;
+        return 0;
+    }
+    if (s->failures < 3) s->failures++;
+    if (remainingRetries) *remainingRetries = 3 - s->failures;
+    return WORM_ERROR_AUTHENTICATION_FAILED;
 }
 
 static uint64_t now(Unit *u) { return (uint64_t)((int64_t)time(NULL) + u->timeOffset); }
@@ -199,7 +213,7 @@ int worm_tse_setup(Context *context, const unsigned char *seed, int seedLength, 
     Unit *u = context->unit;
     if (u->decommissioned) return WORM_ERROR_TSE_DECOMMISSIONED;
     if (u->initialized) return WORM_ERROR_TSE_ALREADY_INITIALIZED;
-    Secret puk, pin, timePin;
+    Secret puk = {0}, pin = {0}, timePin = {0};
     if (!set_secret(&puk, adminPuk, adminPukLength) || !set_secret(&pin, adminPin, adminPinLength) ||
         !set_secret(&timePin, timeAdminPin, timeAdminPinLength))
         return WORM_ERROR_INVALID_PARAMETER;
@@ -256,12 +270,12 @@ int worm_tse_decommission(Context *context)
 
 int worm_user_login(Context *context, int id, const unsigned char *pin, int pinLength, int *remainingRetries)
 {
-    (void)remainingRetries;
     if (!context || (id != USER_ADMIN && id != USER_TIME_ADMIN)) return WORM_ERROR_INVALID_PARAMETER;
     Unit *u = context->unit;
     int res = in_service(u);
     if (res) return res;
-    if (!same_secret(&u->pin[id], pin, pinLength)) return WORM_ERROR_AUTHENTICATION_FAILED;
+    res = check_secret(&u->pin[id], pin, pinLength, remainingRetries);
+    if (res) return res;
     u->loggedIn[id] = 1;
     return 0;
 }
@@ -269,24 +283,24 @@ int worm_user_login(Context *context, int id, const unsigned char *pin, int pinL
 int worm_user_change_pin(Context *context, int id, const unsigned char *pin, int pinLength,
                          const unsigned char *newPin, int newPinLength, int *remainingRetries)
 {
-    (void)remainingRetries;
     if (!context || (id != USER_ADMIN && id != USER_TIME_ADMIN)) return WORM_ERROR_INVALID_PARAMETER;
     Unit *u = context->unit;
     int res = in_service(u);
     if (res) return res;
-    if (!same_secret(&u->pin[id], pin, pinLength)) return WORM_ERROR_AUTHENTICATION_FAILED;
+    res = check_secret(&u->pin[id], pin, pinLength, remainingRetries);
+    if (res) return res;
     return set_secret(&u->pin[id], newPin, newPinLength) ? 0 : WORM_ERROR_INVALID_PARAMETER;
 }
 
 int worm_user_change_puk(Context *context, const unsigned char *puk, int pukLength, const unsigned char *newPuk,
                          int newPukLength, int *remainingRetries)
 {
-    (void)remainingRetries;
     if (!context) return WORM_ERROR_INVALID_PARAMETER;
     Unit *u = context->unit;
     int res = in_service(u);
     if (res) return res;
-    if (!same_secret(&u->puk, puk, pukLength)) return WORM_ERROR_AUTHENTICATION_FAILED;
+    res = check_secret(&u->puk, puk, pukLength, remainingRetries);
+    if (res) return res;
     return set_secret(&u->puk, newPuk, newPukLength) ? 0 : WORM_ERROR_INVALID_PARAMETER;
 }
 
@@ -294,12 +308,12 @@ int worm_user_change_puk(Context *context, const unsigned char *puk, int pukLeng
 int worm_user_unblock(Context *context, int id, const unsigned char *puk, int pukLength,
                       const unsigned char *newPin, int newPinLength, int *remainingRetries)
 {
-    (void)remainingRetries;
     if (!context || (id != USER_ADMIN && id != USER_TIME_ADMIN)) return WORM_ERROR_INVALID_PARAMETER;
     Unit *u = context->unit;
     int res = in_service(u);
     if (res) return res;
-    if (!same_secret(&u->puk, puk, pukLength)) return WORM_ERROR_AUTHENTICATION_FAILED;
+    res = check_secret(&u->puk, puk, pukLength, remainingRetries);
+    if (res) return res;
     return set_secret(&u->pin[id], newPin, newPinLength) ? 0 : WORM_ERROR_INVALID_PARAMETER;
 }
 

@@ -42,6 +42,27 @@ Public Class PrintTests
         Assert.Equal(1, strBon.Split({Chr(27) & "p" & Chr(0)}, StringSplitOptions.None).Length - 1)
     End Sub
 
+    ''' <summary>
+    ''' A missing copy setting prints no copy; a thirteenth tax rate is shown as an error and the
+    ''' receipt still lists its items; a receipt whose items are all cancelled prints empty.
+    ''' </summary>
+    <Fact>
+    Public Sub BonDruckenCopesWithAMissingSettingTooManyRatesAndCancelledItems()
+        Dim strConfig As String = Till.DataFile("config.ini")
+        IO.File.WriteAllLines(strConfig, IO.File.ReadAllLines(strConfig).Where(Function(l) Not l.StartsWith("CopyRechnungPrint")))
+        Using frm As Form1 = Till.OpenForm()
+            BookTable(frm)
+            For iTax As Integer = 3 To 13
+                Till.Exec("INSERT INTO TBL_TAX (ID, tax, bez) VALUES (?, ?, 'MwSt.')", iTax, iTax + 20)
+            Next
+            Assert.Equal(1, Till.ClosingMessages(Sub() Press(frm, "Button18", "TextBox2", "00001")))
+            Assert.Equal(1, Till.Printed("BonDrucker").Split({"Gesamt EUR: 28.00"}, StringSplitOptions.None).Length - 1)
+            Till.Exec("UPDATE TBL_VWAREN SET Storno = '1'")
+            Till.ClosingMessages(Sub() Press(frm, "Button18", "TextBox2", "00001"))
+        End Using
+        Assert.Contains("Gesamt EUR: 0.00", Till.Printed("BonDrucker"))
+    End Sub
+
     <Fact>
     Public Sub BewirtungsbelegTakesTheBBelegLayout()
         Using frm As Form1 = Till.OpenForm()
@@ -86,6 +107,13 @@ Public Class PrintTests
             Press(frm, "Button21", "TextBox1", "5")
             Assert.Contains("Bestellung-Theke 3", Till.Printed("ThekenDrucker"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub StornoSlipNamesTheTablesOperator()
+        Till.Exec("INSERT INTO TBL_TISCHE (TischNr, KassenID, PersonalID) VALUES (5, '0', 7)")
+        modPrint.PrintStornoOrder("5", "Schnitzel", "1", "KuechenPrint")
+        Assert.Contains("Bediener:7", Till.Printed("KuechenDrucker"))
     End Sub
 
     <Fact>

@@ -45,6 +45,31 @@ Public Class RuleTests
         Till.Exec("UPDATE tbl_BonNr SET BonNr = '99999'")
         Assert.Equal("100000", ModFunctions.setBonNr())
         Assert.Equal("100000", Till.Rows("SELECT BonNr FROM tbl_BonNr", "BonNr").Single())
+        ' With no number kept, counting starts again; a number that cannot be kept is not given out.
+        Till.Exec("DELETE FROM tbl_BonNr")
+        Assert.Equal("00001", ModFunctions.setBonNr())
+        Till.Exec("CREATE TRIGGER gesperrt BEFORE UPDATE ON tbl_BonNr BEGIN SELECT RAISE(ABORT, 'gesperrt'); END")
+        Assert.Equal("", ModFunctions.setBonNr())
+    End Sub
+
+    <Fact>
+    Public Sub ABonLineWithoutQuantityCountsNone()
+        Assert.Equal(" x  Schnitzel                     0.00", ModFunctions.GetBonFormule(New ListViewItem({"1", "100", "Schnitzel", "", "12.50", "19"})))
+    End Sub
+
+    ''' <summary>
+    ''' The saves of the receipt's TSE records pass a failed insert on to their caller (this
+    ''' database has none of their tables).
+    ''' </summary>
+    <Fact>
+    Public Sub TseRecordSavesPassAFailureOn()
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonkopf("1", "", 1, "1", 1, "", "", "", "", "", "", "", "", 1, "", "", "", "", "", "", "", "", ""))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonpos("1", "", 1, "1", "1", "", "", "", "", "", "", "", 0, "", "", "", "", 1, 1, "", 1, 1, 1, 1, 1))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonkopf_USt("1", "", 1, "1", 1, 1, 1, 1))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonpos_USt("1", "", 1, "1", "1", 1, 1, 1, 1))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonkopf_Zahlarten("1", "", 1, 1, "Bar", "Bar", "EUR", 1, 1))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveBonpos_Preisfindung("1", "", 1, "1", "1", "", 1, 1, 1, 1))
+        Assert.ThrowsAny(Of Exception)(Sub() modPrint.saveTSE_Transaktionen("1", "", 1, "1", 1, 1, "", "", "", 1, "", "", ""))
     End Sub
 
     <Fact>

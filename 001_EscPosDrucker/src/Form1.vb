@@ -27,9 +27,9 @@ Public Class Form1
 
         modPrint.PrintFromBonNr(TextBox2.Text, 1, "RechnungPrint", "1")
 
-        ' The setting must hold a number, because comparing the text with 0 converts it. Any
-        ' non-zero value prints a copy as well.
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "") <> 0 Then
+        ' The setting must hold a number, because comparing the text with 0 converts it; a missing
+        ' one reads as 0. Any non-zero value prints a copy as well.
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "0") <> 0 Then
             modPrint.PrintFromBonNr(TextBox2.Text, 1, "CopyRechnungPrint", "0")
         End If
 
@@ -40,44 +40,45 @@ Public Class Form1
         ' Same as Button18, but with 2 as the second argument for the hospitality receipt.
         modPrint.PrintFromBonNr(TextBox2.Text, 2, "RechnungPrint", "1")
 
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "") <> 0 Then
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "0") <> 0 Then
             modPrint.PrintFromBonNr(TextBox2.Text, 2, "CopyRechnungPrint", "0")
         End If
     End Sub
 
     Public Sub Button21_Click(sender As Object, e As EventArgs) Handles Button21.Click
         Dim TischNr As String = TextBox1.Text
+        ' Without a numeric table number nothing is printed or marked.
+        If Not IsNumeric(TischNr) Then Exit Sub
         ' Kitchen prints use 1 and bar prints use 2. SavePrintSaldo runs once after each printer
         ' group, with the same number.
         modPrint.PrintOrder(TischNr, "KuechenPrint", 1, txtKassenID2.Text)
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint", "") <> 0 Then
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint", "0") <> 0 Then
             modPrint.PrintOrder(TischNr, "CopyKuechenPrint", 1, txtKassenID2.Text)
         End If
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint2", "") <> 0 Then
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint2", "0") <> 0 Then
             modPrint.PrintOrder(TischNr, "CopyKuechenPrint2", 1, txtKassenID2.Text)
         End If
-        ' CInt requires a numeric table number. A failure here comes after the kitchen prints have
-        ' already gone out.
+        ' CInt takes the table number checked above.
         SavePrintSaldo(1, CInt(TischNr))
         modPrint.PrintOrder(TischNr, "ThekePrint", 2, txtKassenID2.Text)
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyThekePrint", "") <> 0 Then
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyThekePrint", "0") <> 0 Then
             modPrint.PrintOrder(TischNr, "CopyThekePrint", 2, txtKassenID2.Text)
         End If
         SavePrintSaldo(2, CInt(TischNr))
 
-        ' The setting must be numeric for CInt. Only the value 1 also prints talons, in the same
-        ' kitchen-then-bar order.
-        If CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoTalon", "")) = 1 Then
+        ' The setting must be numeric for CInt; a missing one reads as 0. Only the value 1 also
+        ' prints talons, in the same kitchen-then-bar order.
+        If CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoTalon", "0")) = 1 Then
             modPrint.PrintTalon(TischNr, "KuechenPrint", 1)
-            If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint", "") <> 0 Then
+            If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint", "0") <> 0 Then
                 modPrint.PrintTalon(TischNr, "CopyKuechenPrint", 1)
             End If
-            If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint2", "") <> 0 Then
+            If INI_ReadValueFromSettFile("DRUCKER", "CopyKuechenPrint2", "0") <> 0 Then
                 modPrint.PrintTalon(TischNr, "CopyKuechenPrint2", 1)
             End If
             SavePrintTalon(1, CInt(TischNr))
             modPrint.PrintTalon(TischNr, "ThekePrint", 2)
-            If INI_ReadValueFromSettFile("DRUCKER", "CopyThekePrint", "") <> 0 Then
+            If INI_ReadValueFromSettFile("DRUCKER", "CopyThekePrint", "0") <> 0 Then
                 modPrint.PrintTalon(TischNr, "CopyThekePrint", 2)
             End If
             SavePrintTalon(2, CInt(TischNr))
@@ -87,7 +88,7 @@ Public Class Form1
 
     Public Sub Button22_Click(sender As Object, e As EventArgs) Handles Button22.Click
         modPrint.PrintZR(TextBox1.Text, "RechnungPrint")
-        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "") <> 0 Then
+        If INI_ReadValueFromSettFile("DRUCKER", "CopyRechnungPrint", "0") <> 0 Then
             modPrint.PrintZR(TextBox1.Text, "CopyRechnungPrint")
         End If
 
@@ -110,7 +111,10 @@ Public Class Form1
         End If
     End Sub
 
-    Public Sub LoadDataArtikel(intBonID As Integer)
+    ''' <summary>
+    ''' False when the items could not be loaded; the error has been shown then.
+    ''' </summary>
+    Public Function LoadDataArtikel(intBonID As Integer) As Boolean
         Try
             lvSearch.Clear()
             lvSearch.View = View.Details
@@ -154,8 +158,10 @@ Public Class Form1
             objConn.Close()
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Return False
         End Try
-    End Sub
+        Return True
+    End Function
 
 
     ''' <summary>
@@ -165,7 +171,7 @@ Public Class Form1
     ''' failure stay in the database.
     ''' </summary>
     Public Sub cmdSaveBon_Click(sender As Object, e As EventArgs) Handles cmdSaveBon.Click
-        If txtTischNr.Text = "" Then
+        If Not IsNumeric(txtTischNr.Text) Then
             Exit Sub
         End If
 
@@ -176,8 +182,9 @@ Public Class Form1
         If TipMone = "" Then
             TipMone = "0"
         End If
-        ' Reloads lvSearch from TBL_TEMP, and every sum and insert below reads only lvSearch.
-        LoadDataArtikel(intTischNr)
+        ' Reloads lvSearch from TBL_TEMP, and every sum and insert below reads only lvSearch. If
+        ' that fails, nothing is booked.
+        If Not LoadDataArtikel(intTischNr) Then Exit Sub
         ' Holds up to 12 tax rows (indices 0 to 11): ID, rate, label and the running gross total
         ' for that rate. A thirteenth TBL_TAX row raises an error, the Catch shows it and the
         ' booking stops before anything is written.
@@ -205,6 +212,11 @@ Public Class Form1
         Dim ZahlID As String = CType(ComboBox1.SelectedItem, KeyValuePair(Of String, String)).Key.ToString
 
         Dim tmpZeitStamp As String = setBonNr()
+        ' An empty number means that no new number could be kept; nothing is booked then.
+        If tmpZeitStamp = "" Then
+            MessageBox.Show("Bonnummer konnte nicht gespeichert werden!")
+            Exit Sub
+        End If
         Dim sqlSelect As String = ""
         Dim tmpSettFile As String = ""
 
@@ -254,6 +266,7 @@ Public Class Form1
             objConn.Close()
         Catch ex As Exception
             MessageBox.Show(Err.Description)
+            objConn.Close()
             Exit Sub
         End Try
         objCommand = Nothing
@@ -278,6 +291,7 @@ Public Class Form1
             objConn.Close()
         Catch ex As Exception
             MessageBox.Show(Err.Description)
+            objConn.Close()
             Exit Sub
         End Try
         objCommand = Nothing
@@ -362,6 +376,7 @@ Public Class Form1
         Catch ex As Exception
             objConn.Close()
             objCommand = Nothing
+            MessageBox.Show(ex.Message)
             Exit Sub
         End Try
 
@@ -457,7 +472,8 @@ Public Class Form1
                 objCommand = Nothing
                 LogWrite("Artikel verkaufen| Bon: " & tmpZeitStamp & " | " & Strings.Left(tmpMode, 50) & " | Preis: " & tmpItem & " x " & tmpStr)
                 ' A GSR item marks the TBL_GS row named by its EAN with status 1 and value equal
-                ' to its price. Errors here are ignored and the item row is already written.
+                ' to its price. Errors here are ignored, the connection is closed again and the item
+                ' row is already written.
                 If tmpCatID = "GSR" Then
                     Try
                         objCommand = New OleDbCommand("UPDATE TBL_GS SET GS_STATUS = 1, GS_WERT = GS_PRICE WHERE GS_NAME = @GSName", objConn)
@@ -467,12 +483,13 @@ Public Class Form1
                         objConn.Close()
 
                     Catch ex As Exception
-
+                        objConn.Close()
                     End Try
                 End If
             Catch ex As Exception
                 objConn.Close()
                 objCommand = Nothing
+                MessageBox.Show(ex.Message)
                 Exit Sub
             End Try
         Next
@@ -523,8 +540,9 @@ Public Class Form1
                     Catch ex As Exception
                         objConn.Close()
                         objCommand = Nothing
-                        ' A failed discount insert stops the remaining discount rows. The header
-                        ' and item rows already written are kept.
+                        ' A failed discount insert is shown and stops the remaining discount rows.
+                        ' The header and item rows already written are kept.
+                        MessageBox.Show(ex.Message)
                         Exit For
                     End Try
                 End If

@@ -180,14 +180,15 @@ Public Module ModFunctions
     ''' <summary>
     ''' BON/Sondernzeichen and BON/SZCharcode are parallel "|" lists. The i-th search string is
     ''' replaced by Chr of the i-th code, so SZCharcode needs at least as many entries. Replacements
-    ''' run in list order, so a later search string can match an earlier replacement.
+    ''' run in list order, so a later search string can match an earlier replacement. An empty
+    ''' search string, as when the keys are missing, is skipped.
     ''' </summary>
     Public Function ConvertToZeichen(ByVal txt As String) As String
         Dim Charcode = Split(ASCII, "|")
         Dim UmlautListe = Split(UMLAUTE, "|")
         Dim i As Integer
         For i = 0 To UBound(UmlautListe)
-            txt = Replace(txt, UmlautListe(i), Chr(Charcode(i)))
+            If UmlautListe(i) <> "" Then txt = Replace(txt, UmlautListe(i), Chr(Charcode(i)))
         Next
         Return txt
     End Function
@@ -374,9 +375,9 @@ Public Module ModFunctions
         Else
             iMenge = 0
         End If
-        ' Price and quantity text are converted with the current culture and multiplied before
-        ' formatting.
-        Dim iSumme As String = Format(listViewItem.SubItems(4).Text * listViewItem.SubItems(3).Text, "#,##0.00;")
+        ' The price text is converted with the current culture and multiplied by the quantity (0
+        ' when empty) before formatting.
+        Dim iSumme As String = Format(listViewItem.SubItems(4).Text * iMenge, "#,##0.00;")
         Dim iMwSt As String = listViewItem.SubItems(5).Text
         Dim iPreis As String = Format(CDbl(listViewItem.SubItems(4).Text), "#,##0.00;")
         ' These PLU codes print with an empty PLU column.
@@ -658,7 +659,8 @@ Public Module ModFunctions
         Return bCheck
     End Function
     ''' <summary>
-    ''' Returns the highest invoice number as stored, or "00000" when the query fails.
+    ''' Returns the highest invoice number as stored, or "00000" when there is none or the query
+    ''' fails.
     ''' </summary>
     Public Function setMaxBonNr() As String
         Dim sLastNr As String = "00000"
@@ -669,7 +671,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                If IsNothing(reader.Item("BonNr")) = False Then
+                If IsDBNull(reader.Item("BonNr")) = False Then
                     sLastNr = reader.Item("BonNr").ToString
                 End If
             End While
@@ -694,7 +696,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                If IsNothing(reader.Item("MaxBonNr")) = False Then
+                If IsDBNull(reader.Item("MaxBonNr")) = False Then
                     sMaxNr = reader.Item("MaxBonNr").ToString
                 Else
                     sMaxNr = setMaxBonNr()
@@ -724,12 +726,13 @@ Public Module ModFunctions
                 cmd.ExecuteNonQuery()
                 dbConn.Close()
             Catch ex As Exception
+                sNewNr = ""
             End Try
         Catch ex As Exception
 
         End Try
-        ' The new number is returned even when storing it fails. The result is "" when the stored
-        ' number is not numeric or the read fails.
+        ' The result is "" when storing the new number fails, when the stored number is not
+        ' numeric or when the read fails.
         Return sNewNr
     End Function
 
@@ -747,13 +750,13 @@ Public Module ModFunctions
             Dim reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read()
                 sKundenDetails = "Kunden-Nr.: " & reader.Item("KNummer").ToString()
-                If reader.Item("KFirma") <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KFirma")
-                If reader.Item("KName") <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KName")
-                If reader.Item("KStrasse") <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KStrasse")
-                If reader.Item("KPLZ") <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KPLZ") & " "
+                If reader.Item("KFirma").ToString <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KFirma")
+                If reader.Item("KName").ToString <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KName")
+                If reader.Item("KStrasse").ToString <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KStrasse")
+                If reader.Item("KPLZ").ToString <> "" Then sKundenDetails = sKundenDetails & vbCrLf & reader.Item("KPLZ") & " "
                 ' KOrt has no line break of its own. It follows KPLZ on the same line, or the
                 ' previous line when KPLZ is empty.
-                If reader.Item("KOrt") <> "" Then sKundenDetails = sKundenDetails & reader.Item("KOrt")
+                If reader.Item("KOrt").ToString <> "" Then sKundenDetails = sKundenDetails & reader.Item("KOrt")
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -776,7 +779,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                If IsNothing(reader.Item("BID")) = False Then
+                If IsDBNull(reader.Item("BID")) = False Then
                     sBON_ID = reader.Item("BID").ToString()
                 Else
                     sBON_ID = "0"
@@ -921,7 +924,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                If IsNothing(reader.Item("ZMBAR")) = False Then
+                If IsDBNull(reader.Item("ZMBAR")) = False Then
                     iBarMode = reader.Item("ZMBAR")
                 Else
                     iBarMode = 0
@@ -1019,7 +1022,7 @@ Public Module ModFunctions
             dbConn.Open()
             reader = cmd.ExecuteReader
             While reader.Read()
-                If IsNothing(reader("mDate")) = False Then
+                If IsDBNull(reader("mDate")) = False Then
                     mDate = reader.Item("mDate")
                 Else
                     mDate = Now()
@@ -1061,7 +1064,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpID = IIf(IsNothing(reader.Item("minID")), "0", reader.Item("minID"))
+                tmpID = IIf(IsDBNull(reader.Item("minID")), "0", reader.Item("minID"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1082,7 +1085,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpID = IIf(IsNothing(reader.Item("minID")), "0", reader.Item("minID"))
+                tmpID = IIf(IsDBNull(reader.Item("minID")), "0", reader.Item("minID"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1101,7 +1104,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpTime = IIf(IsNothing(reader.Item("BON_START")), "", reader.Item("BON_START"))
+                tmpTime = IIf(IsDBNull(reader.Item("BON_START")), "", reader.Item("BON_START"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1120,7 +1123,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpTime = IIf(IsNothing(reader.Item("BON_ENDE")), "", reader.Item("BON_ENDE"))
+                tmpTime = IIf(IsDBNull(reader.Item("BON_ENDE")), "", reader.Item("BON_ENDE"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1142,7 +1145,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpTANr = IIf(IsNothing(reader.Item("TSE_TANR")), "0", reader.Item("TSE_TANR"))
+                tmpTANr = IIf(IsDBNull(reader.Item("TSE_TANR")), "0", reader.Item("TSE_TANR"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1160,7 +1163,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpSigZ = IIf(IsNothing(reader.Item("TSE_TA_SIGZ")), "0", reader.Item("TSE_TA_SIGZ"))
+                tmpSigZ = IIf(IsDBNull(reader.Item("TSE_TA_SIGZ")), "0", reader.Item("TSE_TA_SIGZ"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1178,7 +1181,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpSig = IIf(IsNothing(reader.Item("TSE_TA_SIG")), "", reader.Item("TSE_TA_SIG"))
+                tmpSig = IIf(IsDBNull(reader.Item("TSE_TA_SIG")), "", reader.Item("TSE_TA_SIG"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1200,7 +1203,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                USTSchlüssel = IIf(IsNothing(reader.Item("UST_SCHLUESSEL")), 0, reader.Item("UST_SCHLUESSEL"))
+                USTSchlüssel = IIf(IsDBNull(reader.Item("UST_SCHLUESSEL")), 0, reader.Item("UST_SCHLUESSEL"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1273,19 +1276,19 @@ Public Module ModFunctions
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
                 If mode = 1 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_SERIAL")), "", reader.Item("TSE_SERIAL"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_SERIAL")), "", reader.Item("TSE_SERIAL"))
                 ElseIf mode = 2 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_SIG_ALGO")), "", reader.Item("TSE_SIG_ALGO"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_SIG_ALGO")), "", reader.Item("TSE_SIG_ALGO"))
                 ElseIf mode = 3 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_ZEITFORMAT")), "", reader.Item("TSE_ZEITFORMAT"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_ZEITFORMAT")), "", reader.Item("TSE_ZEITFORMAT"))
                 ElseIf mode = 4 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_PD_ENCODING")), "", reader.Item("TSE_PD_ENCODING"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_PD_ENCODING")), "", reader.Item("TSE_PD_ENCODING"))
                 ElseIf mode = 5 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_PUBLIC_KEY")), "", reader.Item("TSE_PUBLIC_KEY"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_PUBLIC_KEY")), "", reader.Item("TSE_PUBLIC_KEY"))
                 ElseIf mode = 6 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_ZERTIFIKAT_I")), "", reader.Item("TSE_ZERTIFIKAT_I"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_ZERTIFIKAT_I")), "", reader.Item("TSE_ZERTIFIKAT_I"))
                 ElseIf mode = 7 Then
-                    tmpString = IIf(IsNothing(reader.Item("TSE_ZERTIFIKAT_II")), "", reader.Item("TSE_ZERTIFIKAT_II"))
+                    tmpString = IIf(IsDBNull(reader.Item("TSE_ZERTIFIKAT_II")), "", reader.Item("TSE_ZERTIFIKAT_II"))
                 End If
             End While
             dbConn.Close()
@@ -1310,19 +1313,19 @@ Public Module ModFunctions
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
                 If mode = 1 Then
-                    tmpString = IIf(IsNothing(reader.Item("KName")), "", reader.Item("KName"))
+                    tmpString = IIf(IsDBNull(reader.Item("KName")), "", reader.Item("KName"))
                 ElseIf mode = 2 Then
-                    tmpString = IIf(IsNothing(reader.Item("K_TYP")), "", reader.Item("K_TYP"))
+                    tmpString = IIf(IsDBNull(reader.Item("K_TYP")), "", reader.Item("K_TYP"))
                 ElseIf mode = 3 Then
-                    tmpString = IIf(IsNothing(reader.Item("KSTRASSE")), "", reader.Item("KSTRASSE"))
+                    tmpString = IIf(IsDBNull(reader.Item("KSTRASSE")), "", reader.Item("KSTRASSE"))
                 ElseIf mode = 4 Then
-                    tmpString = IIf(IsNothing(reader.Item("KPLZ")), "", reader.Item("KPLZ"))
+                    tmpString = IIf(IsDBNull(reader.Item("KPLZ")), "", reader.Item("KPLZ"))
                 ElseIf mode = 5 Then
-                    tmpString = IIf(IsNothing(reader.Item("KORT")), "", reader.Item("KORT"))
+                    tmpString = IIf(IsDBNull(reader.Item("KORT")), "", reader.Item("KORT"))
                 ElseIf mode = 6 Then
-                    tmpString = IIf(IsNothing(reader.Item("KLAND")), "", reader.Item("KLAND"))
+                    tmpString = IIf(IsDBNull(reader.Item("KLAND")), "", reader.Item("KLAND"))
                 ElseIf mode = 7 Then
-                    tmpString = IIf(IsNothing(reader.Item("K_USTID")), "", reader.Item("K_USTID"))
+                    tmpString = IIf(IsDBNull(reader.Item("K_USTID")), "", reader.Item("K_USTID"))
                 End If
             End While
             dbConn.Close()
@@ -1347,7 +1350,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                CNr = IIf(IsNothing(reader.Item("Counter")), "0", reader.Item("Counter"))
+                CNr = IIf(IsDBNull(reader.Item("Counter")), "0", reader.Item("Counter"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1373,7 +1376,7 @@ Public Module ModFunctions
             dbConn.Open()
             reader = cmd.ExecuteReader
             While reader.Read
-                CNr = IIf(IsNothing(reader("CNr")) = True, "0", reader("CNr"))
+                CNr = IIf(IsDBNull(reader("CNr")) = True, "0", reader("CNr"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1395,7 +1398,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpName = IIf(IsNothing(reader.Item("Catname")), "", reader.Item("Catname"))
+                tmpName = IIf(IsDBNull(reader.Item("Catname")), "", reader.Item("Catname"))
             End While
             dbConn.Close()
         Catch ex As Exception
@@ -1415,7 +1418,7 @@ Public Module ModFunctions
             dbConn.Open()
             Dim reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader()
             While reader.Read
-                tmpIDTyp = IIf(IsNothing(reader.Item("ZAHLART_TYP")), "", reader.Item("ZAHLART_TYP"))
+                tmpIDTyp = IIf(IsDBNull(reader.Item("ZAHLART_TYP")), "", reader.Item("ZAHLART_TYP"))
             End While
             dbConn.Close()
         Catch ex As Exception

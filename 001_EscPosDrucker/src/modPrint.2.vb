@@ -117,9 +117,10 @@ Partial Module modPrint
 
                 con.Close()
             Catch ex As Exception
-                ' A failed table lookup only shows a message. The slip is still built with the
-                ' default values.
+                ' A failed table lookup only shows a message and closes the connection. The slip
+                ' is still built with the default values.
                 MessageBox.Show(Err.Description)
+                con.Close()
             End Try
             cmd = Nothing
             rs = Nothing
@@ -145,9 +146,9 @@ Partial Module modPrint
                 ' items next to each other. The merge below only combines neighbouring rows, so
                 ' this order is what makes merging work. tpNewVol is the quantity not yet printed,
                 ' and rows with nothing left to print are left out.
-                tempSQL = "SELECT [ID], tpPLU, tpSitzplatz, tpGang, tpProdName, (tpProdVol - tpBestellPrint) as tpNewVol, tpProdPrice, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = " & strTischNr & " AND tpPLU <> 'GSA' AND tpMode = " & intArtikelMode & " AND (tpProdVol - tpBestellPrint) > 0 ORDER BY tpGang ASC, tpSitzplatz ASC, tpProdName ASC, tpProdPrice ASC, tpZutaten ASC, tpBeilage ASC"
+                tempSQL = "SELECT [ID], tpPLU, tpSitzplatz, tpGang, tpProdName, (tpProdVol - tpBestellPrint) as tpNewVol, tpProdPrice, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = ? AND tpPLU <> 'GSA' AND tpMode = " & intArtikelMode & " AND (tpProdVol - tpBestellPrint) > 0 ORDER BY tpGang ASC, tpSitzplatz ASC, tpProdName ASC, tpProdPrice ASC, tpZutaten ASC, tpBeilage ASC"
             Else
-                tempSQL = "SELECT [ID], tpPLU, tpSitzplatz, tpGang, tpProdName, (tpProdVol - tpBestellPrint) as tpNewVol, tpProdPrice, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = " & strTischNr & " AND tpPLU <> 'GSA' AND tpMode = " & intArtikelMode & " AND (tpProdVol - tpBestellPrint) > 0 ORDER BY [ID] ASC"
+                tempSQL = "SELECT [ID], tpPLU, tpSitzplatz, tpGang, tpProdName, (tpProdVol - tpBestellPrint) as tpNewVol, tpProdPrice, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = ? AND tpPLU <> 'GSA' AND tpMode = " & intArtikelMode & " AND (tpProdVol - tpBestellPrint) > 0 ORDER BY [ID] ASC"
             End If
             Try
                 lv.Clear()
@@ -165,6 +166,7 @@ Partial Module modPrint
                 lv.Columns.Add("Preis", 100, HorizontalAlignment.Left)
 
                 cmd = New OleDbCommand(tempSQL, con)
+                cmd.Parameters.AddWithValue("@tpBonID", CDbl(strTischNr))
 
                 con.Open()
                 rowscountTable = 0
@@ -193,12 +195,13 @@ Partial Module modPrint
                                 strBPZutaten = rs("tpZutaten").ToString
                                 strBPBeilage = rs("tpBeilage").ToString
                             Else
-                                ' Only name, price, ingredients and side dishes are compared, not
-                                ' seat or course. A merged line keeps the ID, PLU, seat and course
-                                ' of the first row in its run. Example: quantities 2 and 1 of the
-                                ' same dish in a row give one line with quantity 3.
+                                ' Name, price, ingredients, side dishes, seat and course are
+                                ' compared. A merged line keeps the ID and PLU of the first row in
+                                ' its run. Example: quantities 2 and 1 of the same dish in a row
+                                ' give one line with quantity 3.
                                 If strBPName = rs("tpProdName").ToString And strBPPrice = rs("tpProdPrice").ToString And
-                                        strBPZutaten = rs("tpZutaten").ToString And strBPBeilage = rs("tpBeilage").ToString Then
+                                        strBPZutaten = rs("tpZutaten").ToString And strBPBeilage = rs("tpBeilage").ToString And
+                                        strBPSitz = rs("tpSitzplatz").ToString And strBPGang = rs("tpGang").ToString Then
                                     dblBPVol += CDbl(rs("tpNewVol").ToString)
                                 Else
                                     ' A different row ends the pending group. That group is
@@ -334,9 +337,10 @@ Partial Module modPrint
                     End If
                 End If
             Catch ex As Exception
-                ' A failure while reading items shows a message. Items already added to the list
-                ' are still printed.
+                ' A failure while reading items shows a message, and no slip is printed.
                 MessageBox.Show(Err.Description)
+                con.Close()
+                Exit Sub
             End Try
             ' If there is nothing new to print, the method returns before a printer is opened. The
             ' slip number is then not advanced.
@@ -378,7 +382,7 @@ Partial Module modPrint
                 Case "3"
                     ' Thekendrucker
                     strPrintername = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
-                    strInitializes = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
+                    strInitializes = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                     strCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                     strCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
                     strFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
@@ -483,146 +487,149 @@ Partial Module modPrint
             If lngReturn = 0 Then
                 Exit Sub
             End If
+            ' The printer is ended and closed again also when building the slip fails.
+            Try
 
-            ' The document name and null output settings are passed to StartDocPrinter as they
-            ' are.
-            Dim di As DOCINFO
-            'Ohne den Vorspann geht's nicht!
-            di.pDocName = "AAAAAA"
-            di.pOutputFile = Nothing
-            di.pDataType = Nothing
+                ' The document name and null output settings are passed to StartDocPrinter as they
+                ' are.
+                Dim di As DOCINFO
+                'Ohne den Vorspann geht's nicht!
+                di.pDocName = "AAAAAA"
+                di.pOutputFile = Nothing
+                di.pDataType = Nothing
 
-            Dim lngDocID As Long = RawPrinterHelper.StartDocPrinter(lngFileNum, 1, di)
+                Dim lngDocID As Long = RawPrinterHelper.StartDocPrinter(lngFileNum, 1, di)
 
-            RawPrinterHelper.StartPagePrinter(lngFileNum)
+                RawPrinterHelper.StartPagePrinter(lngFileNum)
 
-            ' Initialisierung des Printers
-            Dim strPrintBuffer As String = ""
-            strPrintBuffer = strPrintBuffer & changeChar(strInitializes)
+                ' Initialisierung des Printers
+                Dim strPrintBuffer As String = ""
+                strPrintBuffer = strPrintBuffer & changeChar(strInitializes)
 
-            ' ESC = 1 selects the printer as the active peripheral device before anything else is
-            ' sent.
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(61) & Chr(1)
+                ' ESC = 1 selects the printer as the active peripheral device before anything else is
+                ' sent.
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(61) & Chr(1)
 
-            If intLogoVorne > 0 Then
-                ' FS p prints the stored logo with this number in the given mode. It is sent only
-                ' when a logo number above zero is configured.
-                strPrintBuffer = strPrintBuffer & Chr(28) & Chr(112) & Chr(intLogoVorne) & Chr(intModusLogoVorne)
-            End If
-
-            ' ESC a 0 sets left alignment.
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
-            ' ESC ! sets the print mode. The mode byte here is taken from the title font setting.
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strTitleFont)
-            strPrintBuffer = strPrintBuffer & ConvertToZeichen(strTischPrint) & vbLf
-
-            ' Initialisierung des Printers
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
-
-            ' ESC d 1 prints the buffer and feeds one line.
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strFont)
-            ' The date uses a fixed day.month.year 24-hour format, whatever the current culture.
-            strPrintBuffer = strPrintBuffer & ConvertToZeichen("Datum:") & " " & Date.Now.ToString("dd.MM.yyyy HH:mm:ss") & changeChar(strLinefeed)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
-            strPrintBuffer = strPrintBuffer & ConvertToZeichen("Bediener:") & ConvertToZeichen(strBedienerName) & changeChar(strLinefeed)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
-
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
-
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strTitleFont)
-            strPrintBuffer = strPrintBuffer & ConvertToZeichen(LTrim(strTitle)) & changeChar(strLinefeed)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
-            ' The separator line closes the header block, and the same separator closes the item
-            ' list below.
-            strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
-
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strFont)
-
-            For rowscountTable = 0 To lv.Items.Count - 1
-                ' Rows with PLU "GSA" or "GSR" never appear on the slip.
-                If Not lv.Items(rowscountTable).SubItems(1).Text = "GSA" And Not lv.Items(rowscountTable).SubItems(1).Text = "GSR" Then
-                    If intTischGangVisible = 1 Then
-                        If Not lv.Items(rowscountTable).SubItems(1).Text = "ZT" And Not lv.Items(rowscountTable).SubItems(1).Text = "BL" Then
-                            ' The first item row prints its course header unless the course is
-                            ' empty or "0". Later item rows print a header only when the course
-                            ' changes to a non-empty value. Example: courses 1, 1, 2 give "Gang:
-                            ' 1" before the first item and "Gang: 2" before the third. Ingredient
-                            ' and side-dish rows never change the current course.
-                            If rowscountTable = 0 Then
-                                strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text
-                                If Not strBPLastGang = "" And Not strBPLastGang = "0" Then
-                                    strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen("Gang: " & strBPLastGang) & changeChar(strLinefeed)
-                                End If
-                            Else
-                                If Not strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text Then
-                                    If Not lv.Items(rowscountTable).SubItems(3).Text = "" Then
-                                        strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen("Gang: " & lv.Items(rowscountTable).SubItems(3).Text) & changeChar(strLinefeed)
-                                    End If
-                                    strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text
-                                End If
-                            End If
-                        End If
-                    End If
-                    ' Free-text rows print only the indented text, with no quantity or seat.
-                    If lv.Items(rowscountTable).SubItems(1).Text = "FRTEXT" Then
-                        strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(lv.Items(rowscountTable).SubItems(4).Text) & changeChar(strLinefeed)
-                    Else
-                        If Not lv.Items(rowscountTable).SubItems(4).Text = "" Then
-                            If Not lv.Items(rowscountTable).SubItems(2).Text = "" Then
-                                ' If a seat is set, the seat and the quantity are each
-                                ' right-aligned in two characters, and the name is cut to 30
-                                ' characters. Example: seat 3, quantity 2 gives " 3 2 x Name".
-                                ' Right keeps only the last two characters, so a quantity of 120
-                                ' prints as "20". No price is printed on this path.
-                                strPrintBuffer = strPrintBuffer & Right("  " & lv.Items(rowscountTable).SubItems(2).Text, 2) & Right("  " & lv.Items(rowscountTable).SubItems(5).Text, 2) & " x " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 30)) & changeChar(strLinefeed)
-                            Else
-                                If Not lv.Items(rowscountTable).SubItems(1).Text = "ZT" And Not lv.Items(rowscountTable).SubItems(1).Text = "BL" Then
-                                    ' Without a seat the name may have up to 35 characters. Only
-                                    ' item rows reach this line, because ingredient and side-dish
-                                    ' rows are handled below.
-                                    strPrintBuffer = strPrintBuffer & Right("  " & lv.Items(rowscountTable).SubItems(5).Text, 2) & " x " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
-                                    If intTischArtikelPreisVisible = 1 Then
-                                        ' The price goes on its own indented line with two
-                                        ' decimals and the small currency symbol. For example 4.5
-                                        ' prints as 4.50, using the current culture's separators.
-                                        strPrintBuffer = strPrintBuffer & "     " & Format(CDbl(lv.Items(rowscountTable).SubItems(6).Text), "#,##0.00;") & " " & ConvertToZeichen(strSmWaehrung) & changeChar(strLinefeed)
-                                    End If
-                                End If
-                                ' Ingredient and side-dish rows are printed only when their
-                                ' setting is 1. Otherwise they are dropped from the slip.
-                                If lv.Items(rowscountTable).SubItems(1).Text = "ZT" And intZutatenSaldoPrint = 1 Then
-                                    strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
-                                End If
-                                If lv.Items(rowscountTable).SubItems(1).Text = "BL" And intBeilagenSaldoPrint = 1 Then
-                                    strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
-                                End If
-                            End If
-                        Else
-                            ' A row with an empty name still produces an indented blank line.
-                            strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(lv.Items(rowscountTable).SubItems(4).Text) & changeChar(strLinefeed)
-                        End If
-                    End If
+                If intLogoVorne > 0 Then
+                    ' FS p prints the stored logo with this number in the given mode. It is sent only
+                    ' when a logo number above zero is configured.
+                    strPrintBuffer = strPrintBuffer & Chr(28) & Chr(112) & Chr(intLogoVorne) & Chr(intModusLogoVorne)
                 End If
-            Next
 
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
-            strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
-            strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
+                ' ESC a 0 sets left alignment.
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
+                ' ESC ! sets the print mode. The mode byte here is taken from the title font setting.
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strTitleFont)
+                strPrintBuffer = strPrintBuffer & ConvertToZeichen(strTischPrint) & vbLf
 
-            ' The cut command comes last, after the closing separator and the feed, so the cut
-            ' falls below the printed text.
-            strPrintBuffer = strPrintBuffer & changeChar(strCutter)
+                ' Initialisierung des Printers
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
 
-            ' The whole slip is built as one string and sent with a single write between starting
-            ' and ending the page.
-            lngReturn = RawPrinterHelper.WritePrinter(lngFileNum, strPrintBuffer, Len(strPrintBuffer), lngOkBytesWritten)
+                ' ESC d 1 prints the buffer and feeds one line.
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strFont)
+                ' The date uses a fixed day.month.year 24-hour format, whatever the current culture.
+                strPrintBuffer = strPrintBuffer & ConvertToZeichen("Datum:") & " " & Date.Now.ToString("dd.MM.yyyy HH:mm:ss") & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
+                strPrintBuffer = strPrintBuffer & ConvertToZeichen("Bediener:") & ConvertToZeichen(strBedienerName) & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
 
-            lngReturn = RawPrinterHelper.EndPagePrinter(lngFileNum)
-            lngReturn = RawPrinterHelper.EndDocPrinter(lngFileNum)
-            lngReturn = RawPrinterHelper.ClosePrinter(lngFileNum)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
+
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strTitleFont)
+                strPrintBuffer = strPrintBuffer & ConvertToZeichen(LTrim(strTitle)) & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
+                ' The separator line closes the header block, and the same separator closes the item
+                ' list below.
+                strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
+
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strFont)
+
+                For rowscountTable = 0 To lv.Items.Count - 1
+                    ' Rows with PLU "GSA" or "GSR" never appear on the slip.
+                    If Not lv.Items(rowscountTable).SubItems(1).Text = "GSA" And Not lv.Items(rowscountTable).SubItems(1).Text = "GSR" Then
+                        If intTischGangVisible = 1 Then
+                            If Not lv.Items(rowscountTable).SubItems(1).Text = "ZT" And Not lv.Items(rowscountTable).SubItems(1).Text = "BL" Then
+                                ' The first item row prints its course header unless the course is
+                                ' empty or "0". Later item rows print a header only when the course
+                                ' changes to a non-empty value. Example: courses 1, 1, 2 give "Gang:
+                                ' 1" before the first item and "Gang: 2" before the third. Ingredient
+                                ' and side-dish rows never change the current course.
+                                If rowscountTable = 0 Then
+                                    strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text
+                                    If Not strBPLastGang = "" And Not strBPLastGang = "0" Then
+                                        strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen("Gang: " & strBPLastGang) & changeChar(strLinefeed)
+                                    End If
+                                Else
+                                    If Not strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text Then
+                                        If Not lv.Items(rowscountTable).SubItems(3).Text = "" Then
+                                            strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen("Gang: " & lv.Items(rowscountTable).SubItems(3).Text) & changeChar(strLinefeed)
+                                        End If
+                                        strBPLastGang = lv.Items(rowscountTable).SubItems(3).Text
+                                    End If
+                                End If
+                            End If
+                        End If
+                        ' Free-text rows print only the indented text, with no quantity or seat.
+                        If lv.Items(rowscountTable).SubItems(1).Text = "FRTEXT" Then
+                            strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(lv.Items(rowscountTable).SubItems(4).Text) & changeChar(strLinefeed)
+                        Else
+                            If Not lv.Items(rowscountTable).SubItems(4).Text = "" Then
+                                If Not lv.Items(rowscountTable).SubItems(2).Text = "" And intTischSitzVisible = 1 Then
+                                    ' If a seat is set and shown, the seat and the quantity are each
+                                    ' right-aligned in two characters, and the name is cut to 30
+                                    ' characters. Example: seat 3, quantity 2 gives " 3 2 x Name".
+                                    ' Right keeps only the last two characters, so a quantity of 120
+                                    ' prints as "20". No price is printed on this path.
+                                    strPrintBuffer = strPrintBuffer & Right("  " & lv.Items(rowscountTable).SubItems(2).Text, 2) & Right("  " & lv.Items(rowscountTable).SubItems(5).Text, 2) & " x " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 30)) & changeChar(strLinefeed)
+                                Else
+                                    If Not lv.Items(rowscountTable).SubItems(1).Text = "ZT" And Not lv.Items(rowscountTable).SubItems(1).Text = "BL" Then
+                                        ' Without a seat the name may have up to 35 characters. Only
+                                        ' item rows reach this line, because ingredient and side-dish
+                                        ' rows are handled below.
+                                        strPrintBuffer = strPrintBuffer & Right("  " & lv.Items(rowscountTable).SubItems(5).Text, 2) & " x " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
+                                        If intTischArtikelPreisVisible = 1 Then
+                                            ' The price goes on its own indented line with two
+                                            ' decimals and the small currency symbol. For example 4.5
+                                            ' prints as 4.50, using the current culture's separators.
+                                            strPrintBuffer = strPrintBuffer & "     " & Format(CDbl(lv.Items(rowscountTable).SubItems(6).Text), "#,##0.00;") & " " & ConvertToZeichen(strSmWaehrung) & changeChar(strLinefeed)
+                                        End If
+                                    End If
+                                    ' Ingredient and side-dish rows are printed only when their
+                                    ' setting is 1. Otherwise they are dropped from the slip.
+                                    If lv.Items(rowscountTable).SubItems(1).Text = "ZT" And intZutatenSaldoPrint = 1 Then
+                                        strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
+                                    End If
+                                    If lv.Items(rowscountTable).SubItems(1).Text = "BL" And intBeilagenSaldoPrint = 1 Then
+                                        strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(Left(lv.Items(rowscountTable).SubItems(4).Text, 35)) & changeChar(strLinefeed)
+                                    End If
+                                End If
+                            Else
+                                ' A row with an empty name still produces an indented blank line.
+                                strPrintBuffer = strPrintBuffer & "     " & ConvertToZeichen(lv.Items(rowscountTable).SubItems(4).Text) & changeChar(strLinefeed)
+                            End If
+                        End If
+                    End If
+                Next
+
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
+                strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
+
+                ' The cut command comes last, after the closing separator and the feed, so the cut
+                ' falls below the printed text.
+                strPrintBuffer = strPrintBuffer & changeChar(strCutter)
+
+                ' The whole slip is built as one string and sent with a single write between starting
+                ' and ending the page.
+                lngReturn = RawPrinterHelper.WritePrinter(lngFileNum, strPrintBuffer, Len(strPrintBuffer), lngOkBytesWritten)
+            Finally
+                lngReturn = RawPrinterHelper.EndPagePrinter(lngFileNum)
+                lngReturn = RawPrinterHelper.EndDocPrinter(lngFileNum)
+                lngReturn = RawPrinterHelper.ClosePrinter(lngFileNum)
+            End Try
             ' Bonnummer +1
             INI_WriteValueToSettFile("GLOBAL", "Bonnummer", strBonNumberTitle)
         End If

@@ -52,6 +52,19 @@ Partial Public Module modPrint
 
         '-- Bon-Titel
         strBonTitel = BonTitleText(strTischNr, iPageType, 1)
+        '-- Bediener des Tisches; ohne Eintrag 0
+        Try
+            Dim con As OleDb.OleDbConnection = DBHelper.GetConnection()
+            Dim cmd As New OleDb.OleDbCommand("SELECT PersonalID FROM TBL_TISCHE WHERE TischNr = ?", con)
+            cmd.Parameters.AddWithValue("@TischNr", CDbl(strTischNr))
+            con.Open()
+            Dim rs As OleDb.OleDbDataReader = cmd.ExecuteReader()
+            Do While rs.Read()
+                iBedienerNr = IIf(IsDBNull(rs("PersonalID")), 0, rs("PersonalID"))
+            Loop
+            con.Close()
+        Catch ex As Exception
+        End Try
         '-- Bedienername
         If INI_ReadValueFromSettFile("GLOBAL", "BedienerName", "") = "1" Then
             lpcNewlineChar = setPersonalName(iBedienerNr, 1, 1, CStr(iPersonalNumber))
@@ -96,7 +109,7 @@ Partial Public Module modPrint
             Case "3"
 
                 Printer = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
-                InitCommand = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
+                InitCommand = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                 CutCommand = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 PrintFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 TitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")

@@ -306,7 +306,7 @@ Partial Public Module modPrint
             Case "3"
 
                 strPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
-                strInitializes = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
+                strInitializes = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                 strCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 strCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
                 strFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
@@ -422,6 +422,8 @@ Partial Public Module modPrint
         RawPrinterHelper.StartPagePrinter(hPrinter)
 
         Dim strEndTalon As String = ""
+        ' The item-building loops above used the counter as well, so it starts again here.
+        intZutatCount = 0
 
         ' All tickets go into one ESC/POS string that is sent in a single write. A row whose PLU
         ' column reads "ZT" or "BL" belongs to the article row above it.

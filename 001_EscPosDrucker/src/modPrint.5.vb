@@ -4,10 +4,9 @@ Imports System.Data.OleDb
 
 Partial Public Module modPrint
     ''' <summary>
-    ''' Builds one ESC/POS string and sends it to the cash drawer over serial port COM4. The
-    ''' CashDrawComp value read below does not choose the port. WriteLine adds the port's NewLine
-    ''' after the command bytes. Any failure, such as a missing or busy port, is swallowed, so
-    ''' callers get no signal.
+    ''' Builds one ESC/POS string and sends it to the cash drawer over the serial port that
+    ''' CashDrawComp names, e.g. COM4. WriteLine adds the port's NewLine after the command bytes.
+    ''' Any failure, such as a missing or busy port, is swallowed, so callers get no signal.
     ''' </summary>
     Public Sub openDraw()
 
@@ -35,7 +34,7 @@ Partial Public Module modPrint
             Text &= ChangeChar(sCut2)
 
 
-            Using port As IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort("COM4")
+            Using port As IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(sPort2)
                 port.WriteLine(Text)
             End Using
 
@@ -115,7 +114,7 @@ Partial Public Module modPrint
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3"
                 sPort2 = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
-                sInit2 = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
+                sInit2 = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                 sCut2 = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sCash2 = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
                 sCashDraw2 = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
@@ -328,8 +327,8 @@ Partial Public Module modPrint
 
     End Sub
     ''' <summary>
-    ''' Inserts one receipt header row. Any exception, including a failed connection or insert, is
-    ''' swallowed, so callers cannot tell that the row was not written.
+    ''' Inserts one receipt header row. Any exception, including a failed connection or insert,
+    ''' closes the connection and reaches the caller, which so learns that the row is missing.
     ''' </summary>
     Public Sub saveBonkopf(ByVal Z_KASSE_ID As String, ByVal Z_ERSTELLUNG As String, ByVal Z_NR As Long, ByVal BON_ID As String, ByVal BON_NR As Long, ByVal BON_TYP As String, ByVal BON_NAME As String, ByVal TERMINAL_ID As String, ByVal BON_STORNO As String, ByVal BON_START As String, ByVal BON_ENDE As String, ByVal BEDIENER_ID As String, ByVal BEDIENER_NAME As String, ByVal UMS_BRUTTO As Double, ByVal KUNDE_NAME As String, ByVal KUNDE_ID As String, ByVal KUNDE_TYP As String, ByVal KUNDE_STRASSE As String, ByVal KUNDE_PLZ As String, ByVal KUNDE_ORT As String, ByVal KUNDE_LAND As String, ByVal KUNDE_USTID As String, ByVal BON_NOTIZ As String)
 
@@ -372,7 +371,8 @@ Partial Public Module modPrint
             cn.Close()
             cmd1.Dispose()
         Catch ex As Exception
-
+            cn.Close()
+            Throw
         End Try
 
 

@@ -6,7 +6,7 @@ Partial Public Module modPrint
     ' * Save Bonpos
     Public Sub saveBonpos(Z_KASSE_ID As String, Z_ERSTELLUNG As String, Z_NR As Long, BON_ID As String, POS_ZEILE As String, GUTSCHEIN_NR As String, ARTIKELTEXT As String, POS_TERMINAL_ID As String, GV_TYP As String, GV_NAME As String, INHAUS As String, P_STORNO As String, AGENTUR_ID As Long, ART_NR As String, GTIN As String, WARENGR_ID As String, WARENGR As String, MENGE As Double, FAKTOR As Double, EINHEIT As String, STK_BR As Double, UST_SCHLUESSEL As Long, POS_BRUTTO As Double, POS_NETTO As Double, POS_UST As Double)
         ' The connection is fetched outside the Try, so an exception from DBHelper.GetConnection
-        ' reaches the caller. Every later error in this method is swallowed.
+        ' reaches the caller. Every later error closes the connection and reaches the caller too.
         Dim conn As OleDbConnection = DBHelper.GetConnection()
 
         Try
@@ -50,8 +50,8 @@ Partial Public Module modPrint
             cmd.Parameters.AddWithValue("@param24", IIf(IsNothing(POS_NETTO), 0, POS_NETTO))
             cmd.Parameters.AddWithValue("@param25", IIf(IsNothing(POS_UST), 0, POS_UST))
 
-            ' Any failure here or in Open is caught and dropped, so callers get no sign of whether
-            ' the line item was written.
+            ' Any failure here or in Open closes the connection and is passed on, so callers learn
+            ' that the line item was not written.
             cmd.ExecuteNonQuery()
 
             conn.Close()
@@ -59,6 +59,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub
@@ -92,6 +94,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub
@@ -125,6 +129,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub
@@ -158,6 +164,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub
@@ -193,6 +201,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub
@@ -201,7 +211,7 @@ Partial Public Module modPrint
     Public Sub saveTSE_Transaktionen(Z_KASSE_ID As String, Z_ERSTELLUNG As String, Z_NR As Long, BON_ID As String, TSE_ID As Long, TSE_TANR As Long, TSE_TA_START As String, TSE_TA_ENDE As String, TSE_TA_VORGANGSART As String, TSE_TA_SIGZ As Long, TSE_TA_SIG As String, TSE_TA_FEHLER As String, TSE_TA_VORGANGSDATEN As String)
         ' Writes one signed transaction record per call. TSE_TA_SIG and TSE_TA_VORGANGSDATEN are
         ' written exactly as passed, without trimming or length checks. If a column cannot hold
-        ' them, the insert fails and the error is swallowed like any other.
+        ' them, the insert fails and the error reaches the caller like any other.
         Dim conn As OleDbConnection = DBHelper.GetConnection()
 
         Try
@@ -231,6 +241,8 @@ Partial Public Module modPrint
             cmd.Dispose()
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
 
     End Sub

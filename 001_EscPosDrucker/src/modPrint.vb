@@ -154,15 +154,17 @@ Partial Public Module modPrint
                 End If
                 ' The row index also advances for skipped duplicates, so their rows stay unset.
                 ' More than 12 rows in TBL_TAX run past the array bounds. The exception then ends
-                ' the read in the Catch, and the rates read so far remain.
+                ' the read in the Catch, which closes the connection, and the rates read so far
+                ' remain.
                 iDS += 1
             End While
             conny.Close()
         Catch ex As Exception
             MessageBox.Show(Err.Description)
+            conny.Close()
         End Try
         Cmd = Nothing
-        Rec.Close()
+        If Rec IsNot Nothing Then Rec.Close()
         Rec = Nothing
 
         Dim strBonNr2 As String = ""
@@ -331,7 +333,8 @@ Partial Public Module modPrint
             conny.Close()
 
 
-            If iCombine = 1 Then
+            ' iDS is 0 only when no row was read; then there is no pending item.
+            If iCombine = 1 And iDS > 0 Then
                 With lvReceiptList
                     Dim lvitm As ListViewItem = .Items.Add(strArtikelID)
                     lvitm.SubItems.Add(strArtikelPLU)
@@ -369,7 +372,10 @@ Partial Public Module modPrint
             End If
 
         Catch ex As Exception
+            ' Without its items the receipt is not printed.
             MessageBox.Show(Err.Description)
+            conny.Close()
+            Exit Sub
         End Try
 
         ' --------------------------
@@ -422,7 +428,7 @@ Partial Public Module modPrint
 
             Case "3"
                 strDrucker = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
-                strInitialize = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
+                strInitialize = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                 strCutPaper = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 strCashDrawerPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
                 strCashdraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
@@ -530,297 +536,301 @@ Partial Public Module modPrint
         ' OpenPrinter returns 0 when the printer cannot be opened. The method then ends without
         ' printing or opening the drawer.
         If lResult = 0 Then Exit Sub
+        ' The printer is ended and closed again also when building the receipt fails.
+        Try
 
-        Dim di As New DOCINFO
-        di.pDocName = "AAAAAA"
-        di.pOutputFile = Nothing
-        di.pDataType = Nothing
+            Dim di As New DOCINFO
+            di.pDocName = "AAAAAA"
+            di.pOutputFile = Nothing
+            di.pDataType = Nothing
 
-        Dim aBytes As Long = RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
-        Call RawPrinterHelper.StartPagePrinter(hPrinter)
+            Dim aBytes As Long = RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
+            Call RawPrinterHelper.StartPagePrinter(hPrinter)
 
-        Dim sBuffer As String = ""
+            Dim sBuffer As String = ""
 
-        sBuffer = sBuffer & changeChar(strInitialize)
-        ' ESC = 1 selects the printer as the device that receives the following data.
-        sBuffer = sBuffer & Chr(27) & "=" & Chr(1)
+            sBuffer = sBuffer & changeChar(strInitialize)
+            ' ESC = 1 selects the printer as the device that receives the following data.
+            sBuffer = sBuffer & Chr(27) & "=" & Chr(1)
 
-        If strLogoVorne > 0 Then
-            ' FS p prints the stored logo with the configured number and mode. A setting of 0
-            ' skips it.
-            sBuffer = sBuffer & Chr(28) & "p" & Chr(strLogoVorne) & Chr(strLogoModus)
+            If strLogoVorne > 0 Then
+                ' FS p prints the stored logo with the configured number and mode. A setting of 0
+                ' skips it.
+                sBuffer = sBuffer & Chr(28) & "p" & Chr(strLogoVorne) & Chr(strLogoModus)
 
-        End If
+            End If
 
-        sBuffer = sBuffer & Chr(27) & "a" & Chr(strHeaderNachher)
-        ' ESC ! sets the print mode from the numeric font setting. The title and body fonts at 515
-        ' and 586 go through changeChar instead, so those settings are stored in a different form.
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(strHeaderFont)
+            sBuffer = sBuffer & Chr(27) & "a" & Chr(strHeaderNachher)
+            ' ESC ! sets the print mode from the numeric font setting. The title and body fonts at 515
+            ' and 586 go through changeChar instead, so those settings are stored in a different form.
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(strHeaderFont)
 
-        sBuffer = sBuffer & ConvertToZeichen(LTrim(strBonHeaderFile)) & changeChar(strLineFeed)
+            sBuffer = sBuffer & ConvertToZeichen(LTrim(strBonHeaderFile)) & changeChar(strLineFeed)
 
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-        sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+            sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
 
-        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
+            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
 
-        sBuffer = sBuffer & ConvertToZeichen("Rechnung: " & strBonNr) & changeChar(strLineFeed)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+            sBuffer = sBuffer & ConvertToZeichen("Rechnung: " & strBonNr) & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
 
-        If Trim(strTische) <> "" Then
-            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-            sBuffer = sBuffer & ConvertToZeichen(strTische) & changeChar(strLineFeed)
-        End If
+            If Trim(strTische) <> "" Then
+                sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+                sBuffer = sBuffer & ConvertToZeichen(strTische) & changeChar(strLineFeed)
+            End If
 
-        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-
-
-        sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(strInhaltFont)
+            sBuffer = sBuffer & strLine & changeChar(strLineFeed)
 
 
-        For iDS = 0 To lvReceiptList.Items.Count - 1
-            ' "DL" rows print nothing and add nothing to the totals. Every row other than ZT, BL
-            ' and FRTEXT is treated as a sale line.
-            If lvReceiptList.Items(iDS).SubItems(1).Text = "DL" Then
+            sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(strInhaltFont)
 
 
-            Else
-                If lvReceiptList.Items(iDS).SubItems(1).Text <> "ZT" And
-                    lvReceiptList.Items(iDS).SubItems(1).Text <> "BL" And
-                    lvReceiptList.Items(iDS).SubItems(1).Text <> "FRTEXT" Then
-
-                    sBuffer = sBuffer & ConvertToZeichen(GetBonFormule(lvReceiptList.Items(iDS))) & changeChar(strLineFeed)
-
-                    strMwSt = lvReceiptList.Items(iDS).SubItems(3).Text
-                    ' The line total is price (column 4) times quantity (column 3). For example,
-                    ' 2.50 × 3 = 7.50. It is added to its rate bucket and to the grand total.
-                    ' Extras and sides never reach this branch, so they add nothing.
-                    dMwStMenge = lvReceiptList.Items(iDS).SubItems(4).Text * lvReceiptList.Items(iDS).SubItems(3).Text
-                    strVersteckterInhalt = lvReceiptList.Items(iDS).SubItems(5).Text
-
-
-                    ' UBound of the two-dimensional array returns the first bound, 11, so all
-                    ' twelve rate rows are checked. Matching is a text comparison between the
-                    ' item's ProdTax and the rate text from TBL_TAX, so both must be written the
-                    ' same way. An item whose rate matches no row still counts toward the total
-                    ' but appears in no breakdown line.
-                    For j = 0 To UBound(vWaren)
-                        If vWaren(j, 1) = strVersteckterInhalt Then
-                            vWaren(j, 3) = CDbl(vWaren(j, 3)) + dMwStMenge
-                        End If
-                    Next
-
-                    dGesamtSumme = dGesamtSumme + dMwStMenge
+            For iDS = 0 To lvReceiptList.Items.Count - 1
+                ' "DL" rows print nothing and add nothing to the totals. Every row other than ZT, BL
+                ' and FRTEXT is treated as a sale line.
+                If lvReceiptList.Items(iDS).SubItems(1).Text = "DL" Then
 
 
                 Else
-                    If lvReceiptList.Items(iDS).SubItems(1).Text = "ZT" And iZuatenPrint = 1 Then
+                    If lvReceiptList.Items(iDS).SubItems(1).Text <> "ZT" And
+                        lvReceiptList.Items(iDS).SubItems(1).Text <> "BL" And
+                        lvReceiptList.Items(iDS).SubItems(1).Text <> "FRTEXT" Then
 
-                        sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
+                        sBuffer = sBuffer & ConvertToZeichen(GetBonFormule(lvReceiptList.Items(iDS))) & changeChar(strLineFeed)
+
+                        strMwSt = lvReceiptList.Items(iDS).SubItems(3).Text
+                        ' The line total is price (column 4) times quantity (column 3). For example,
+                        ' 2.50 × 3 = 7.50. It is added to its rate bucket and to the grand total.
+                        ' Extras and sides never reach this branch, so they add nothing.
+                        dMwStMenge = lvReceiptList.Items(iDS).SubItems(4).Text * lvReceiptList.Items(iDS).SubItems(3).Text
+                        strVersteckterInhalt = lvReceiptList.Items(iDS).SubItems(5).Text
+
+
+                        ' UBound of the two-dimensional array returns the first bound, 11, so all
+                        ' twelve rate rows are checked. Matching is a text comparison between the
+                        ' item's ProdTax and the rate text from TBL_TAX, so both must be written the
+                        ' same way. An item whose rate matches no row still counts toward the total
+                        ' but appears in no breakdown line.
+                        For j = 0 To UBound(vWaren)
+                            If vWaren(j, 1) = strVersteckterInhalt Then
+                                vWaren(j, 3) = CDbl(vWaren(j, 3)) + dMwStMenge
+                            End If
+                        Next
+
+                        dGesamtSumme = dGesamtSumme + dMwStMenge
+
+
+                    Else
+                        If lvReceiptList.Items(iDS).SubItems(1).Text = "ZT" And iZuatenPrint = 1 Then
+
+                            sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
+                        End If
+
+                        If lvReceiptList.Items(iDS).SubItems(1).Text = "BL" And iBeilagenPrint = 1 Then
+                            sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
+                        End If
+
+                        If lvReceiptList.Items(iDS).SubItems(1).Text = "FRTEXT" Then
+                            sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
+                        End If
+
                     End If
-
-                    If lvReceiptList.Items(iDS).SubItems(1).Text = "BL" And iBeilagenPrint = 1 Then
-                        sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
-                    End If
-
-                    If lvReceiptList.Items(iDS).SubItems(1).Text = "FRTEXT" Then
-                        sBuffer = sBuffer & "    " & ConvertToZeichen(lvReceiptList.Items(iDS).SubItems(2).Text) & changeChar(strLineFeed)
-                    End If
-
                 End If
-            End If
-        Next
+            Next
 
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-
-        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
-        sBuffer = sBuffer & ConvertToZeichen("Gesamt") & " " & ConvertToZeichen(strBonWaehrungSm) & ": " & Format(dGesamtSumme, "#,##0.00;") & changeChar(strLineFeed)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-
-
-        sBuffer = sBuffer & strLine2 & changeChar(strLineFeed)
-
-
-        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
-
-        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen("MwSt.% |  Brutto  |  Netto  |   Steuer") & changeChar(strLineFeed)
-
-        For i = 0 To UBound(vWaren)
-            ' Only the gross per rate is stored; net and tax are derived from it. Example: 11.90
-            ' gross at 19 % gives a net of 11.90 × 100 / 119 = 10.00 and a tax of 11.90 − 10.00 =
-            ' 1.90. Tax is the gross minus the net rounded to two places. Rows with no turnover or
-            ' a zero rate are left out.
-            If vWaren(i, 3) <> 0 Then
-                If vWaren(i, 1) <> 0 Then
-                    ' Right() keeps only the last characters of the space-padded value. This gives
-                    ' fixed widths of 5, 9, 8 and 8 characters that line up under the heading. A
-                    ' longer value is cut from the left.
-                    sBuffer = sBuffer & Microsoft.VisualBasic.Right("    " & strDSpace & vWaren(i, 1), 5) & "% |"
-                    sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)), "#,##0.00;"), 9) & " |"
-                    sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), "#,##0.00;"), 8) & " |"
-                    sBuffer = sBuffer & Microsoft.VisualBasic.Right("     " & strDSpace & Format(CDbl(vWaren(i, 3)) - Math.Round(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), 2), "#,##0.00;"), 8) & changeChar(strLineFeed)
-                End If
-            End If
-        Next
-
-        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-
-        sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
-
-        sBuffer = sBuffer & ConvertToZeichen("Zahlart:") & " " & ConvertToZeichen(strCashmode) & "  " & Format(dGesamtSumme, "#,##0.00;") & " " & ConvertToZeichen(strBonWaehrungSm) & changeChar(strLineFeed)
-
-        sBuffer = sBuffer & ConvertToZeichen("Datum") & " " & strDatum & changeChar(strLineFeed)
-        sBuffer = sBuffer & ConvertToZeichen("Bediener:") & " " & ConvertToZeichen(strBediener) & changeChar(strLineFeed)
-        sBuffer = sBuffer & "Kasse: " & ConvertToZeichen(strKasse) & changeChar(strLineFeed)
-
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-
-        If Trim(strKunden) <> "" Then
-            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-            sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-            sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
-
-            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
-            sBuffer = sBuffer & ConvertToZeichen(strKunden) & changeChar(strLineFeed)
-
-            ' When both customer text and Artikel text exist, a single rule separates them. The
-            ' Artikel block below then adds its leading rule only when no customer block was
-            ' printed.
-            If Trim(strArtikelMwSt) <> "" Then
-                sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-                sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-                sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-            End If
-
-        End If
-
-        If Trim(strArtikelMwSt) <> "" Then
-            If Trim(strKunden) = "" Then
-                sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-                sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-            End If
-            sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
-            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
-            sBuffer = sBuffer & ConvertToZeichen(strArtikelMwSt) & changeChar(strLineFeed)
             sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
             sBuffer = sBuffer & strLine & changeChar(strLineFeed)
 
-        End If
-
-        ' Footer
-
-        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strTitleFont)
+            sBuffer = sBuffer & ConvertToZeichen("Gesamt") & " " & ConvertToZeichen(strBonWaehrungSm) & ": " & Format(dGesamtSumme, "#,##0.00;") & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
 
 
-        sBuffer = sBuffer & Chr(27) & "a" & Chr(strFooterNachher)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(strFooterFont)
-
-        sBuffer = sBuffer & ConvertToZeichen(Trim(strBonFooterFile)) & changeChar(strLineFeed)
-
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+            sBuffer = sBuffer & strLine2 & changeChar(strLineFeed)
 
 
-        ' Transaktionsnummer drucken
-        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
 
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen("MwSt.% |  Brutto  |  Netto  |   Steuer") & changeChar(strLineFeed)
 
-        sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+            For i = 0 To UBound(vWaren)
+                ' Only the gross per rate is stored; net and tax are derived from it. Example: 11.90
+                ' gross at 19 % gives a net of 11.90 × 100 / 119 = 10.00 and a tax of 11.90 − 10.00 =
+                ' 1.90. Tax is the gross minus the net rounded to two places. Rows with no turnover or
+                ' a zero rate are left out.
+                If vWaren(i, 3) <> 0 Then
+                    If vWaren(i, 1) <> 0 Then
+                        ' Right() keeps only the last characters of the space-padded value. This gives
+                        ' fixed widths of 5, 9, 8 and 8 characters that line up under the heading. A
+                        ' longer value is cut from the left.
+                        sBuffer = sBuffer & Microsoft.VisualBasic.Right("    " & strDSpace & vWaren(i, 1), 5) & "% |"
+                        sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)), "#,##0.00;"), 9) & " |"
+                        sBuffer = sBuffer & Microsoft.VisualBasic.Right("        " & strDSpace & Format(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), "#,##0.00;"), 8) & " |"
+                        sBuffer = sBuffer & Microsoft.VisualBasic.Right("     " & strDSpace & Format(CDbl(vWaren(i, 3)) - Math.Round(CDbl(vWaren(i, 3)) * 100 / (100 + CDbl(vWaren(i, 1))), 2), "#,##0.00;"), 8) & changeChar(strLineFeed)
+                    End If
+                End If
+            Next
 
-        ' TANR drucken:
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        ' Labels use ESC ! 9 (emphasized, font B) and values use ESC ! 1 (font B). Serial,
-        ' signature and public key get a line break after the label, so their long values start on
-        ' a new line.
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Transaktion    : ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & getBON_TANR(strBonNr) & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
 
-        ' TANR START_TIME
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Start          : ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & getBON_START(strBonNr) & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
 
-        ' TANR END_TIME
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Ende           : ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & getBON_ENDE(strBonNr) & changeChar(strLineFeed)
+            sBuffer = sBuffer & ConvertToZeichen("Zahlart:") & " " & ConvertToZeichen(strCashmode) & "  " & Format(dGesamtSumme, "#,##0.00;") & " " & ConvertToZeichen(strBonWaehrungSm) & changeChar(strLineFeed)
 
-        ' TANR SICHERUNGSID
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Signaturnr.    : ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & getBON_SIGZ(strBonNr) & changeChar(strLineFeed)
+            sBuffer = sBuffer & ConvertToZeichen("Datum") & " " & strDatum & changeChar(strLineFeed)
+            sBuffer = sBuffer & ConvertToZeichen("Bediener:") & " " & ConvertToZeichen(strBediener) & changeChar(strLineFeed)
+            sBuffer = sBuffer & "Kasse: " & ConvertToZeichen(strKasse) & changeChar(strLineFeed)
 
-        ' TIMEFORMAT:
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Zeitformat     : ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_ZEITFORMAT", "")) & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
 
-        ' CRYPTALGORYTHMN
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-HashAlgorithmus: ")
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_SIG_ALGO", "")) & changeChar(strLineFeed)
+            If Trim(strKunden) <> "" Then
+                sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+                sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+                sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
 
-        ' TSE SERIAL
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Seriennummer   : ") & changeChar(strLineFeed)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_SERIAL", "")) & changeChar(strLineFeed)
+                sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
+                sBuffer = sBuffer & ConvertToZeichen(strKunden) & changeChar(strLineFeed)
 
-        ' TANR SIGNATURE
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-Signatur       : ") & changeChar(strLineFeed)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen(getBON_SIG(strBonNr)) & changeChar(strLineFeed)
+                ' When both customer text and Artikel text exist, a single rule separates them. The
+                ' Artikel block below then adds its leading rule only when no customer block was
+                ' printed.
+                If Trim(strArtikelMwSt) <> "" Then
+                    sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+                    sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+                    sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+                End If
 
-        ' PUBLIC KEY
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
-        sBuffer = sBuffer & ConvertToZeichen("TSE-PublicKey      : ") & changeChar(strLineFeed)
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
-        sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_PUBLIC_KEY", "")) & changeChar(strLineFeed)
-
-        sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
-        sBuffer = sBuffer & strLine & changeChar(strLineFeed)
-
-        ' Footer endet
-
-        If strLogoUnten > 0 Then
-            sBuffer = sBuffer & Chr(28) & "p" & Chr(strLogoUnten) & Chr(strLogoModusUnten)
-        End If
-
-        sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
-
-        sBuffer = sBuffer & changeChar(strCutPaper)
-
-        ' The drawer opens only when OrderCashDraw is 0 and the caller passes iDrawer 1. Port "1"
-        ' appends the drawer command after the cut, so the printer fires it. Port "2" calls
-        ' openDraw, which runs before the receipt data is written below.
-        If CInt(INI_ReadValueFromSettFile("DRUCKER", "OrderCashDraw", "")) = 0 Then
-            If strCashDrawerPort = "1" And iDrawer = 1 Then
-                sBuffer = sBuffer & changeChar(strCashdraw)
             End If
-            If strCashDrawerPort = "2" And iDrawer = 1 Then
-                openDraw()
+
+            If Trim(strArtikelMwSt) <> "" Then
+                If Trim(strKunden) = "" Then
+                    sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+                    sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+                End If
+                sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
+                sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
+                sBuffer = sBuffer & ConvertToZeichen(strArtikelMwSt) & changeChar(strLineFeed)
+                sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+                sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+
             End If
-        End If
 
-        Dim Bytes As Long
+            ' Footer
 
-        ' All commands and text are collected in sBuffer and sent in one write, so nothing reaches
-        ' the printer before this point.
-        lResult = RawPrinterHelper.WritePrinter(hPrinter, sBuffer, Len(sBuffer), Bytes)
-        lResult = RawPrinterHelper.EndPagePrinter(hPrinter)
-        lResult = RawPrinterHelper.EndDocPrinter(hPrinter)
-        lResult = RawPrinterHelper.ClosePrinter(hPrinter)
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+
+
+            sBuffer = sBuffer & Chr(27) & "a" & Chr(strFooterNachher)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(strFooterFont)
+
+            sBuffer = sBuffer & ConvertToZeichen(Trim(strBonFooterFile)) & changeChar(strLineFeed)
+
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+
+
+            ' Transaktionsnummer drucken
+            sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+
+
+            sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+
+            ' TANR drucken:
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            ' Labels use ESC ! 9 (emphasized, font B) and values use ESC ! 1 (font B). Serial,
+            ' signature and public key get a line break after the label, so their long values start on
+            ' a new line.
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Transaktion    : ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & getBON_TANR(strBonNr) & changeChar(strLineFeed)
+
+            ' TANR START_TIME
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Start          : ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & getBON_START(strBonNr) & changeChar(strLineFeed)
+
+            ' TANR END_TIME
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Ende           : ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & getBON_ENDE(strBonNr) & changeChar(strLineFeed)
+
+            ' TANR SICHERUNGSID
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Signaturnr.    : ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & getBON_SIGZ(strBonNr) & changeChar(strLineFeed)
+
+            ' TIMEFORMAT:
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Zeitformat     : ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_ZEITFORMAT", "")) & changeChar(strLineFeed)
+
+            ' CRYPTALGORYTHMN
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-HashAlgorithmus: ")
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_SIG_ALGO", "")) & changeChar(strLineFeed)
+
+            ' TSE SERIAL
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Seriennummer   : ") & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_SERIAL", "")) & changeChar(strLineFeed)
+
+            ' TANR SIGNATURE
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-Signatur       : ") & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(getBON_SIG(strBonNr)) & changeChar(strLineFeed)
+
+            ' PUBLIC KEY
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(9)
+            sBuffer = sBuffer & ConvertToZeichen("TSE-PublicKey      : ") & changeChar(strLineFeed)
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(1)
+            sBuffer = sBuffer & ConvertToZeichen(INI_ReadValueFromSettFile("TSE", "TSE_PUBLIC_KEY", "")) & changeChar(strLineFeed)
+
+            sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
+            sBuffer = sBuffer & strLine & changeChar(strLineFeed)
+
+            ' Footer endet
+
+            If strLogoUnten > 0 Then
+                sBuffer = sBuffer & Chr(28) & "p" & Chr(strLogoUnten) & Chr(strLogoModusUnten)
+            End If
+
+            sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
+
+            sBuffer = sBuffer & changeChar(strCutPaper)
+
+            ' The drawer opens only when OrderCashDraw is 0 and the caller passes iDrawer 1. Port "1"
+            ' appends the drawer command after the cut, so the printer fires it. Port "2" calls
+            ' openDraw, which runs before the receipt data is written below.
+            If CInt(INI_ReadValueFromSettFile("DRUCKER", "OrderCashDraw", "")) = 0 Then
+                If strCashDrawerPort = "1" And iDrawer = 1 Then
+                    sBuffer = sBuffer & changeChar(strCashdraw)
+                End If
+                If strCashDrawerPort = "2" And iDrawer = 1 Then
+                    openDraw()
+                End If
+            End If
+
+            Dim Bytes As Long
+
+            ' All commands and text are collected in sBuffer and sent in one write, so nothing reaches
+            ' the printer before this point.
+            lResult = RawPrinterHelper.WritePrinter(hPrinter, sBuffer, Len(sBuffer), Bytes)
+        Finally
+            lResult = RawPrinterHelper.EndPagePrinter(hPrinter)
+            lResult = RawPrinterHelper.EndDocPrinter(hPrinter)
+            lResult = RawPrinterHelper.ClosePrinter(hPrinter)
+        End Try
 
     End Sub
 
@@ -944,12 +954,12 @@ Partial Public Module modPrint
             MessageBox.Show(Err.Description)
         End Try
 
-        ' Printer settings of the profile, as in PrintFromBonNr; ThekePrinter takes BPInitializes.
+        ' Printer settings of the profile, as in PrintFromBonNr.
         Dim iProfil As Int32 = Array.IndexOf({"1", "2", "3"}, INI_ReadValueFromSettFile("DRUCKER", strPrinter, ""))
         If iProfil < 0 Then Exit Sub
         Dim strKurz As String = {"BP", "KP", "TP"}(iProfil)
         Dim strDrucker As String = INI_ReadValueFromSettFile("DRUCKER", {"BonPrinter", "KuechenPrinter", "ThekePrinter"}(iProfil), "")
-        Dim strInitialize As String = INI_ReadValueFromSettFile("DRUCKER", {"BPInitializes", "KPInitializes", "BPInitializes"}(iProfil), "")
+        Dim strInitialize As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Initializes", "")
         Dim strCutPaper As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Cutter", "")
         Dim strFont As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "Font", "")
         Dim strTitleFont As String = INI_ReadValueFromSettFile("DRUCKER", strKurz & "TitleFont", "")

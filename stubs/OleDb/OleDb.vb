@@ -26,7 +26,11 @@ Namespace System.Data.OleDb
             Next
         End Sub
 
+        ''' <summary>
+        ''' As with OleDb, a connection that is already open cannot be opened again.
+        ''' </summary>
         Public Sub Open()
+            If Sqlite IsNot Nothing Then Throw New InvalidOperationException("The connection is already open.")
             Dim blnNew As Boolean = Not IO.File.Exists(strFile)
             Sqlite = New SqliteConnection("Data Source=" & strFile)
             Sqlite.Open()

@@ -213,7 +213,7 @@ int worm_tse_setup(Context *context, const unsigned char *seed, int seedLength, 
     Unit *u = context->unit;
     if (u->decommissioned) return WORM_ERROR_TSE_DECOMMISSIONED;
     if (u->initialized) return WORM_ERROR_TSE_ALREADY_INITIALIZED;
-    Secret puk = {0}, pin = {0}, timePin = {0};
+    Secret puk, pin, timePin;
     if (!set_secret(&puk, adminPuk, adminPukLength) || !set_secret(&pin, adminPin, adminPinLength) ||
         !set_secret(&timePin, timeAdminPin, timeAdminPinLength))
         return WORM_ERROR_INVALID_PARAMETER;

@@ -176,32 +176,30 @@ Public Class Form1
         End If
 
         Dim blnDebug As Boolean = False
-        Dim intTischNr As String = txtTischNr.Text
-        Dim TipMone As String = txtTrinkgeld.Text
+        Dim strTischNr As String = txtTischNr.Text
+        Dim TipMoney As String = txtTrinkgeld.Text
         ' An empty tip is stored as "0".
-        If TipMone = "" Then
-            TipMone = "0"
+        If TipMoney = "" Then
+            TipMoney = "0"
         End If
         ' Reloads lvSearch from TBL_TEMP, and every sum and insert below reads only lvSearch. If
         ' that fails, nothing is booked.
-        If Not LoadDataArtikel(intTischNr) Then Exit Sub
+        If Not LoadDataArtikel(strTischNr) Then Exit Sub
         ' Holds up to 12 tax rows (indices 0 to 11): ID, rate, label and the running gross total
         ' for that rate. A thirteenth TBL_TAX row raises an error, the Catch shows it and the
         ' booking stops before anything is written.
         Dim rsTAX(11, 3) As String
-        Dim rsArt(0, 5) As String
         Dim BonSumme As Double = 0
         Dim tmpRechBetrag As Double
-        Dim tmpACItem As String
-        Dim iCntr As Integer = 0
-        Dim tmpStr As String = ""
+        Dim tmpItemTax As String
+        Dim iAusserHaus As Integer = 0
+        Dim tmpPrice As String = ""
         Dim tmpMWSt As String = ""
-        Dim tmpMWSt2 As String = ""
-        Dim tmpItem As String
+        Dim tmpMenge As String
         Dim tmpBonID As String
 
         If RadioButton2.Checked Then
-            iCntr = 1
+            iAusserHaus = 1
         End If
 
         ' ComboBox2 must hold a number; Form1_Load offers 1 to 10.
@@ -211,14 +209,14 @@ Public Class Form1
         Dim Zahlart As String = CType(ComboBox1.SelectedItem, KeyValuePair(Of String, String)).Value.ToString
         Dim ZahlID As String = CType(ComboBox1.SelectedItem, KeyValuePair(Of String, String)).Key.ToString
 
-        Dim tmpZeitStamp As String = setBonNr()
+        Dim tmpBonNr As String = setBonNr()
         ' An empty number means that no new number could be kept; nothing is booked then.
-        If tmpZeitStamp = "" Then
+        If tmpBonNr = "" Then
             MessageBox.Show("Bonnummer konnte nicht gespeichert werden!")
             Exit Sub
         End If
         Dim sqlSelect As String = ""
-        Dim tmpSettFile As String = ""
+        Dim tmpKundenText As String = ""
 
         Dim EbeneID As Integer = 0
         Dim KundenNr As Integer = 0
@@ -227,26 +225,23 @@ Public Class Form1
         Dim TischKassenID As String = "0"
         Dim settMode As Integer = 0
 
-        Dim tmpZutaten As String = ""
         Dim tmpBeilage As String = ""
-        Dim vZahlungsText As String = ""
-        Dim Text9 As String = ""
-        Dim Text10 As String = ""
         Dim tmpCatID As String = ""
-        Dim tmpStornoID As String = ""
+        Dim vZahlungsText As String = ""
+        Dim tmpZutaten As String = ""
+        Dim tmpPLU As String = ""
+        Dim tmpMode As String = ""
         Dim tmpZutatenText As String = ""
         Dim tmpPluEAN As String = ""
-        Dim tmpMode As String = ""
+        Dim tmpProdName As String = ""
         '
-        Dim vBonTitelOhne69 As String = ""
+        Dim vBonTitel As String = ""
         Dim Barcode As String = ""
 
         Dim objConn As OleDbConnection = GetConnection()
         Dim objDataReader As OleDbDataReader
         Dim objCommand As OleDbCommand
         Dim TaxStartFrom As Integer = 0
-
-        TaxStartFrom = 0
 
         Try
 
@@ -275,7 +270,7 @@ Public Class Form1
 
         Try
             objCommand = New OleDbCommand("SELECT settMode, EbeneID, KundenNr, KundenRabatt, PersonalID, KassenID FROM TBL_TISCHE WHERE TischNr = @TischNr AND KassenID = @KassenID", objConn)
-            objCommand.Parameters.AddWithValue("@TischNr", CInt(intTischNr))
+            objCommand.Parameters.AddWithValue("@TischNr", CInt(strTischNr))
             objCommand.Parameters.AddWithValue("@KassenID", txtKassenID3.Text)
             objConn.Open()
             objDataReader = objCommand.ExecuteReader()
@@ -298,9 +293,9 @@ Public Class Form1
         objDataReader = Nothing
 
 
-        vBonTitelOhne69 = BonTitleText(intTischNr, EbeneID, settMode)
+        vBonTitel = BonTitleText(strTischNr, EbeneID, settMode)
 
-        tmpSettFile = getKundeDetails(KundenNr)
+        tmpKundenText = getKundeDetails(KundenNr)
 
         For x = 0 To lvSearch.Items.Count - 1
             ' wenn Vorspeise, Beilage, Zutaten dann nicht aufs Konto buchen sondern 0
@@ -315,18 +310,18 @@ Public Class Form1
                     BonSumme += tmpRechBetrag
 
 
-                    ' iCntr is 1 only for Außer Haus, which takes the rate from tpProdTax; Im Haus
-                    ' takes it from tpProdTax2.
-                    If iCntr = 1 Then
-                        tmpACItem = lvSearch.Items(x).SubItems(5).Text
+                    ' iAusserHaus is 1 only for Außer Haus, which takes the rate from
+                    ' tpProdTax; Im Haus takes it from tpProdTax2.
+                    If iAusserHaus = 1 Then
+                        tmpItemTax = lvSearch.Items(x).SubItems(5).Text
                     Else
-                        tmpACItem = lvSearch.Items(x).SubItems(6).Text
+                        tmpItemTax = lvSearch.Items(x).SubItems(6).Text
                     End If
 
                     For z = 0 To UBound(rsTAX, 1)
                         ' The rate text must match the TBL_TAX text exactly. An item whose rate
                         ' matches no row counts in BonSumme but in no tax total.
-                        If rsTAX(z, 1) = tmpACItem Then
+                        If rsTAX(z, 1) = tmpItemTax Then
                             ' String plus Double adds numerically, e.g. "0" + 7.0 gives 7, which
                             ' is stored back as text.
                             rsTAX(z, 3) = rsTAX(z, 3) + tmpRechBetrag
@@ -342,7 +337,7 @@ Public Class Form1
             objCommand = New OleDbCommand("INSERT INTO TBL_BESTELLUNGEN (Rechnungsnr, PersonalID, Datum, Artikel, Summe, Bezahlt, Gegeben, Cashmode, Zabschlag, Eingabe, Ausgabe, KundenID, BStorno, TischText, KundenRabatt, KundenText, Trinkgeld, EbeneID, TischID, TischMode, KassenID, Checkprotocol, GastMenge, CASHNr) VALUES (@param1, @param2, @param3, @param4, @param5, @param6, @param7, @param8, @param9, @param10, @param11, @param12, @param13, @param14, @param15, @param16, @param17, @param18, @param19, @param20, @param21, @param22, @param23, @param24)", objConn)
             objConn.Open()
 
-            objCommand.Parameters.AddWithValue("@param1", tmpZeitStamp)
+            objCommand.Parameters.AddWithValue("@param1", tmpBonNr)
             objCommand.Parameters.AddWithValue("@param2", ChangePersonalID(PersonalID, TischKassenID))
             objCommand.Parameters.AddWithValue("@param3", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"))
             objCommand.Parameters.AddWithValue("@param4", " ")
@@ -357,22 +352,22 @@ Public Class Form1
             objCommand.Parameters.AddWithValue("@param11", "0")
             objCommand.Parameters.AddWithValue("@param12", CStr(KundenNr))
             objCommand.Parameters.AddWithValue("@param13", "0")
-            objCommand.Parameters.AddWithValue("@param14", vBonTitelOhne69)
+            objCommand.Parameters.AddWithValue("@param14", vBonTitel)
             objCommand.Parameters.AddWithValue("@param15", CStr(KundenRabatt))
-            objCommand.Parameters.AddWithValue("@param16", tmpSettFile)
-            objCommand.Parameters.AddWithValue("@param17", TipMone)
+            objCommand.Parameters.AddWithValue("@param16", tmpKundenText)
+            objCommand.Parameters.AddWithValue("@param17", TipMoney)
             objCommand.Parameters.AddWithValue("@param18", CStr(EbeneID))
-            objCommand.Parameters.AddWithValue("@param19", intTischNr)
+            objCommand.Parameters.AddWithValue("@param19", strTischNr)
             objCommand.Parameters.AddWithValue("@param20", CStr(settMode))
             objCommand.Parameters.AddWithValue("@param21", txtKassenID3.Text)
-            objCommand.Parameters.AddWithValue("@param22", StrCrypt(DateTime.Now.ToString("ddMMyyyyHHmmss") & tmpZeitStamp, 30, True))  'Checkprotocol
+            objCommand.Parameters.AddWithValue("@param22", StrCrypt(DateTime.Now.ToString("ddMMyyyyHHmmss") & tmpBonNr, 30, True))  'Checkprotocol
             objCommand.Parameters.AddWithValue("@param23", CStr(GastZahl)) 'GastMengen
             objCommand.Parameters.AddWithValue("@param24", getBarMode(Zahlart))
 
             objCommand.ExecuteNonQuery()
             objConn.Close()
             objCommand = Nothing
-            LogWrite("Bon erstellen: " & tmpZeitStamp)
+            LogWrite("Bon erstellen: " & tmpBonNr)
         Catch ex As Exception
             objConn.Close()
             objCommand = Nothing
@@ -380,19 +375,16 @@ Public Class Form1
             Exit Sub
         End Try
 
-        ' The item and discount rows reference the ID found for tmpZeitStamp, so they are written
+        ' The item and discount rows reference the ID found for tmpBonNr, so they are written
         ' only after the header insert has succeeded.
-        tmpBonID = returnBonID(tmpZeitStamp)
+        tmpBonID = returnBonID(tmpBonNr)
         For x = 0 To lvSearch.Items.Count - 1
 
-            ' The variable names do not match the columns. By index, 4 is tpPLU and goes to PLU, 7
-            ' is tpMode and goes to Mode, 8 is tpCatID and goes to CatID, 9 is tpBeilage and goes
-            ' to vBeilage, and 10 is tpZutaten and goes to vZutaten.
-            tmpCatID = lvSearch.Items(x).SubItems(4).Text
+            tmpPLU = lvSearch.Items(x).SubItems(4).Text
             ' Product names are cut to 50 characters, the same length used for the check text and
             ' the log.
-            tmpMode = Strings.Left(lvSearch.Items(x).SubItems(1).Text, 50)
-            If iCntr = 1 Then
+            tmpProdName = Strings.Left(lvSearch.Items(x).SubItems(1).Text, 50)
+            If iAusserHaus = 1 Then
                 tmpMWSt = lvSearch.Items(x).SubItems(5).Text
             Else
                 tmpMWSt = lvSearch.Items(x).SubItems(6).Text
@@ -401,35 +393,35 @@ Public Class Form1
             ' grouping under the current culture, and parsed back with the same culture further
             ' down.
             If lvSearch.Items(x).SubItems(2).Text <> "" Then
-                tmpStr = Format(CDbl(lvSearch.Items(x).SubItems(2).Text), "#,##0.00;")
+                tmpPrice = Format(CDbl(lvSearch.Items(x).SubItems(2).Text), "#,##0.00;")
             Else
-                tmpStr = "0"
+                tmpPrice = "0"
             End If
             If lvSearch.Items(x).SubItems(3).Text <> "" Then
-                tmpItem = lvSearch.Items(x).SubItems(3).Text
+                tmpMenge = lvSearch.Items(x).SubItems(3).Text
             Else
-                tmpItem = "0"
+                tmpMenge = "0"
             End If
 
             If lvSearch.Items(x).SubItems(7).Text <> "" Then
-                tmpStornoID = lvSearch.Items(x).SubItems(7).Text
+                tmpMode = lvSearch.Items(x).SubItems(7).Text
             Else
-                tmpStornoID = "0"
+                tmpMode = "0"
             End If
             If lvSearch.Items(x).SubItems(8).Text <> "" Then
-                tmpBeilage = lvSearch.Items(x).SubItems(8).Text
+                tmpCatID = lvSearch.Items(x).SubItems(8).Text
             Else
-                tmpBeilage = "0"
+                tmpCatID = "0"
             End If
             If lvSearch.Items(x).SubItems(9).Text <> "" Then
-                tmpZutaten = lvSearch.Items(x).SubItems(9).Text
+                tmpBeilage = lvSearch.Items(x).SubItems(9).Text
             Else
-                tmpZutaten = ""
+                tmpBeilage = ""
             End If
             If lvSearch.Items(x).SubItems(10).Text <> "" Then
-                Text10 = lvSearch.Items(x).SubItems(10).Text
+                tmpZutaten = lvSearch.Items(x).SubItems(10).Text
             Else
-                Text10 = ""
+                tmpZutaten = ""
             End If
             If lvSearch.Items(x).SubItems(11).Text <> "" Then
                 tmpZutatenText = lvSearch.Items(x).SubItems(11).Text
@@ -446,35 +438,35 @@ Public Class Form1
                 objCommand = New OleDbCommand("INSERT INTO TBL_VWAREN (PLU, KellnerID, ProdName, ProdPrice, ProdTax, ProdVol, [Date], BonNr, Storno, CatID, Leergut, Mode, KundenRabatt, vZutaten, vBeilage, KassenID, vZutatenText, Checkprotocol, StornoID, prodEAN) VALUES (@param1, @param2, @param3, @param4, @param5, @param6, @param7, @param8, @param9, @param10, @param11, @param12, @param13, @param14, @param15, @param16, @param17, @param18, @param19, @param20)", objConn)
                 objConn.Open()
 
-                objCommand.Parameters.AddWithValue("@param1", tmpCatID)
+                objCommand.Parameters.AddWithValue("@param1", tmpPLU)
                 objCommand.Parameters.AddWithValue("@param2", ChangePersonalID(PersonalID, TischKassenID))
-                objCommand.Parameters.AddWithValue("@param3", tmpMode)
-                objCommand.Parameters.AddWithValue("@param4", tmpStr)
+                objCommand.Parameters.AddWithValue("@param3", tmpProdName)
+                objCommand.Parameters.AddWithValue("@param4", tmpPrice)
                 objCommand.Parameters.AddWithValue("@param5", tmpMWSt)
-                objCommand.Parameters.AddWithValue("@param6", tmpItem)
+                objCommand.Parameters.AddWithValue("@param6", tmpMenge)
                 objCommand.Parameters.AddWithValue("@param7", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"))
                 objCommand.Parameters.AddWithValue("@param8", tmpBonID)
                 objCommand.Parameters.AddWithValue("@param9", "0")
-                objCommand.Parameters.AddWithValue("@param10", tmpBeilage)
+                objCommand.Parameters.AddWithValue("@param10", tmpCatID)
                 objCommand.Parameters.AddWithValue("@param11", "0")
-                objCommand.Parameters.AddWithValue("@param12", tmpStornoID)
+                objCommand.Parameters.AddWithValue("@param12", tmpMode)
                 objCommand.Parameters.AddWithValue("@param13", CStr(KundenRabatt))
-                objCommand.Parameters.AddWithValue("@param14", Text10)
-                objCommand.Parameters.AddWithValue("@param15", tmpZutaten)
+                objCommand.Parameters.AddWithValue("@param14", tmpZutaten)
+                objCommand.Parameters.AddWithValue("@param15", tmpBeilage)
                 objCommand.Parameters.AddWithValue("@param16", txtKassenID3.Text)
                 objCommand.Parameters.AddWithValue("@param17", tmpZutatenText)
-                objCommand.Parameters.AddWithValue("@param18", StrCrypt(Strings.Left(tmpMode, 50) & Format(CDbl(tmpStr), "#,##0.00;"), 30, True))  'Textprotocol
+                objCommand.Parameters.AddWithValue("@param18", StrCrypt(Strings.Left(tmpProdName, 50) & Format(CDbl(tmpPrice), "#,##0.00;"), 30, True))  'Textprotocol
                 objCommand.Parameters.AddWithValue("@param19", "0")
                 objCommand.Parameters.AddWithValue("@param20", tmpPluEAN)
 
                 objCommand.ExecuteNonQuery()
                 objConn.Close()
                 objCommand = Nothing
-                LogWrite("Artikel verkaufen| Bon: " & tmpZeitStamp & " | " & Strings.Left(tmpMode, 50) & " | Preis: " & tmpItem & " x " & tmpStr)
+                LogWrite("Artikel verkaufen| Bon: " & tmpBonNr & " | " & Strings.Left(tmpProdName, 50) & " | Preis: " & tmpMenge & " x " & tmpPrice)
                 ' A GSR item marks the TBL_GS row named by its EAN with status 1 and value equal
                 ' to its price. Errors here are ignored, the connection is closed again and the item
                 ' row is already written.
-                If tmpCatID = "GSR" Then
+                If tmpPLU = "GSR" Then
                     Try
                         objCommand = New OleDbCommand("UPDATE TBL_GS SET GS_STATUS = 1, GS_WERT = GS_PRICE WHERE GS_NAME = @GSName", objConn)
                         objCommand.Parameters.AddWithValue("@GSName", tmpPluEAN)
@@ -535,7 +527,7 @@ Public Class Form1
                         objCommand.ExecuteNonQuery()
                         objConn.Close()
                         objCommand = Nothing
-                        LogWrite("K-Rabatt " & KundenRabatt & "% für Bon: " & tmpZeitStamp & "| Betrag: " & rsRabattBetrag)
+                        LogWrite("K-Rabatt " & KundenRabatt & "% für Bon: " & tmpBonNr & "| Betrag: " & rsRabattBetrag)
 
                     Catch ex As Exception
                         objConn.Close()

@@ -61,7 +61,7 @@ Partial Public Module modPrint
         Dim strArtikelPreis As String = ""
         Dim strZutatenID As String = ""
         Dim strBeilagenID As String = ""
-        Dim strArtikelMwSt As String = ""
+        Dim strArtikelText As String = ""
 
         Dim vText() As String
         Dim vText2() As String
@@ -69,7 +69,7 @@ Partial Public Module modPrint
         Dim strMwSt As String = ""
         Dim strMwStOld As String = ""
         Dim dMwStMenge As Double = 0
-        Dim strVersteckterInhalt As String = ""
+        Dim strArtikelTax As String = ""
 
         ' A value of 1 enables printing of extras, printing of sides and merging of identical
         ' items, respectively.
@@ -104,7 +104,7 @@ Partial Public Module modPrint
                 dKundenRabatt = IIf(IsDBNull(Rec("KundenRabatt")), 0, Rec("KundenRabatt"))
                 dMitarbeiter = IIf(IsDBNull(Rec("PersonalID")), 0, Rec("PersonalID"))
 
-                strArtikelMwSt = IIf(IsDBNull(Rec("Artikel")), "", Rec("Artikel"))
+                strArtikelText = IIf(IsDBNull(Rec("Artikel")), "", Rec("Artikel"))
                 strKasse = IIf(IsDBNull(Rec("KassenID")), "0", Rec("KassenID"))
 
                 iDS += 1
@@ -544,7 +544,7 @@ Partial Public Module modPrint
             di.pOutputFile = Nothing
             di.pDataType = Nothing
 
-            Dim aBytes As Long = RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
+            RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
             Call RawPrinterHelper.StartPagePrinter(hPrinter)
 
             Dim sBuffer As String = ""
@@ -561,8 +561,8 @@ Partial Public Module modPrint
             End If
 
             sBuffer = sBuffer & Chr(27) & "a" & Chr(strHeaderNachher)
-            ' ESC ! sets the print mode from the numeric font setting. The title and body fonts at 515
-            ' and 586 go through changeChar instead, so those settings are stored in a different form.
+            ' ESC ! sets the print mode from the numeric font setting. The title and body fonts go
+            ' through changeChar instead, so those settings are stored in a different form.
             sBuffer = sBuffer & Chr(27) & "!" & Chr(strHeaderFont)
 
             sBuffer = sBuffer & ConvertToZeichen(LTrim(strBonHeaderFile)) & changeChar(strLineFeed)
@@ -600,12 +600,11 @@ Partial Public Module modPrint
 
                         sBuffer = sBuffer & ConvertToZeichen(GetBonFormule(lvReceiptList.Items(iDS))) & changeChar(strLineFeed)
 
-                        strMwSt = lvReceiptList.Items(iDS).SubItems(3).Text
                         ' The line total is price (column 4) times quantity (column 3). For example,
                         ' 2.50 × 3 = 7.50. It is added to its rate bucket and to the grand total.
                         ' Extras and sides never reach this branch, so they add nothing.
                         dMwStMenge = lvReceiptList.Items(iDS).SubItems(4).Text * lvReceiptList.Items(iDS).SubItems(3).Text
-                        strVersteckterInhalt = lvReceiptList.Items(iDS).SubItems(5).Text
+                        strArtikelTax = lvReceiptList.Items(iDS).SubItems(5).Text
 
 
                         ' UBound of the two-dimensional array returns the first bound, 11, so all
@@ -614,7 +613,7 @@ Partial Public Module modPrint
                         ' same way. An item whose rate matches no row still counts toward the total
                         ' but appears in no breakdown line.
                         For j = 0 To UBound(vWaren)
-                            If vWaren(j, 1) = strVersteckterInhalt Then
+                            If vWaren(j, 1) = strArtikelTax Then
                                 vWaren(j, 3) = CDbl(vWaren(j, 3)) + dMwStMenge
                             End If
                         Next
@@ -697,7 +696,7 @@ Partial Public Module modPrint
                 ' When both customer text and Artikel text exist, a single rule separates them. The
                 ' Artikel block below then adds its leading rule only when no customer block was
                 ' printed.
-                If Trim(strArtikelMwSt) <> "" Then
+                If Trim(strArtikelText) <> "" Then
                     sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
                     sBuffer = sBuffer & strLine & changeChar(strLineFeed)
                     sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
@@ -705,14 +704,14 @@ Partial Public Module modPrint
 
             End If
 
-            If Trim(strArtikelMwSt) <> "" Then
+            If Trim(strArtikelText) <> "" Then
                 If Trim(strKunden) = "" Then
                     sBuffer = sBuffer & Chr(27) & "d" & Chr(1)
                     sBuffer = sBuffer & strLine & changeChar(strLineFeed)
                 End If
                 sBuffer = sBuffer & Chr(27) & "a" & Chr(0)
                 sBuffer = sBuffer & Chr(27) & "!" & changeChar(strFont)
-                sBuffer = sBuffer & ConvertToZeichen(strArtikelMwSt) & changeChar(strLineFeed)
+                sBuffer = sBuffer & ConvertToZeichen(strArtikelText) & changeChar(strLineFeed)
                 sBuffer = sBuffer & Chr(27) & "!" & Chr(0)
                 sBuffer = sBuffer & strLine & changeChar(strLineFeed)
 

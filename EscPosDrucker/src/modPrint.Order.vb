@@ -6,7 +6,7 @@ Partial Module modPrint
     ''' <summary>
     ''' Druckt die neuen Artikel eines Tisches als Bestellbon
     ''' </summary>
-    Public Sub PrintOrder(ByVal strTischNr As String, ByVal strPrinter As String, ByVal intArtikelMode As Integer, ByVal intKassenID As String)
+    Public Sub PrintOrder(ByVal strTischNr As String, ByVal strPrinter As String, ByVal intArtikelMode As Integer, ByVal strKassenID As String)
         Dim strPrintername As String = ""
         Dim strInitializes As String = ""
         Dim strCutter As String = ""
@@ -14,8 +14,8 @@ Partial Module modPrint
         Dim strFont As String = ""
         Dim strTitleFont As String = ""
         Dim strLinefeed As String = ""
-        Dim strDoubleLine As String = ""
         Dim strLine As String = ""
+        Dim strDoubleLine As String = ""
         Dim strSpace As String = ""
         Dim strDruckTEXT As String = ""
         Dim strTEXT As String = ""
@@ -41,7 +41,7 @@ Partial Module modPrint
         Dim intBPPreis As Double
         Dim intBPEbenID As Integer = 0
         Dim intBPBedienerID As Integer = 0
-        Dim lngFileNum As Long
+        Dim hPrinter As Long
         Dim lngOkBytesWritten As Long
         Dim strPufferArray() As String
         Dim strPufferArray2() As String
@@ -98,7 +98,7 @@ Partial Module modPrint
             Try
                 cmd = New OleDbCommand("SELECT * FROM TBL_TISCHE WHERE KassenID = ? AND TischNr = ?", con)
                 ' A missing till ID is sent as an empty string, so the query still runs.
-                cmd.Parameters.AddWithValue("@KassenID", If(intKassenID, ""))
+                cmd.Parameters.AddWithValue("@KassenID", If(strKassenID, ""))
                 ' The table number is sent as a Double, so it must be numeric here.
                 cmd.Parameters.AddWithValue("@TischNr", CDbl(strTischNr))
 
@@ -131,7 +131,7 @@ Partial Module modPrint
             If INI_ReadValueFromSettFile("GLOBAL", "BedienerName", "") = "1" Then
                 ' With the BedienerName setting at "1" the staff name is printed, otherwise the
                 ' numeric staff ID. If the table had no staff entry, that ID is 0.
-                strBedienerName = setPersonalName(intBedienerID, 1, 1, intKassenID)
+                strBedienerName = setPersonalName(intBedienerID, 1, 1, strKassenID)
             Else
                 strBedienerName = CStr(intBedienerID)
             End If
@@ -427,9 +427,9 @@ Partial Module modPrint
             ' Example: 80 gives 80 / 2 + 4 = 44 characters. CInt rounds halves to even, so 57
             ' gives 32.
             intPaper = CInt(intPaper / 2 + 4)
-            strDoubleLine = New String("-"c, intPaper)
-            strLine = New String("="c, intPaper)
-            strSpace = New String(" "c, CInt(30))
+            strLine = New String("-"c, intPaper)
+            strDoubleLine = New String("="c, intPaper)
+            strSpace = New String(" "c, 30)
 
             ' Bonbreite festlegen
             ' Font Normal festlegen
@@ -483,7 +483,7 @@ Partial Module modPrint
 
             ' If the printer cannot be opened, nothing is printed and the slip number stays as it
             ' was.
-            lngReturn = RawPrinterHelper.OpenPrinter(strPrintername, lngFileNum, 0)
+            lngReturn = RawPrinterHelper.OpenPrinter(strPrintername, hPrinter, 0)
             If lngReturn = 0 Then
                 Exit Sub
             End If
@@ -498,9 +498,9 @@ Partial Module modPrint
                 di.pOutputFile = Nothing
                 di.pDataType = Nothing
 
-                Dim lngDocID As Long = RawPrinterHelper.StartDocPrinter(lngFileNum, 1, di)
+                Dim lngDocID As Long = RawPrinterHelper.StartDocPrinter(hPrinter, 1, di)
 
-                RawPrinterHelper.StartPagePrinter(lngFileNum)
+                RawPrinterHelper.StartPagePrinter(hPrinter)
 
                 ' Initialisierung des Printers
                 Dim strPrintBuffer As String = ""
@@ -542,7 +542,7 @@ Partial Module modPrint
                 strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
                 ' The separator line closes the header block, and the same separator closes the item
                 ' list below.
-                strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & strLine & changeChar(strLinefeed)
 
                 strPrintBuffer = strPrintBuffer & Chr(27) & Chr(97) & Chr(0)
                 strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & changeChar(strFont)
@@ -615,7 +615,7 @@ Partial Module modPrint
                 Next
 
                 strPrintBuffer = strPrintBuffer & Chr(27) & Chr(33) & Chr(0)
-                strPrintBuffer = strPrintBuffer & strDoubleLine & changeChar(strLinefeed)
+                strPrintBuffer = strPrintBuffer & strLine & changeChar(strLinefeed)
                 strPrintBuffer = strPrintBuffer & Chr(27) & Chr(100) & Chr(1)
 
                 ' The cut command comes last, after the closing separator and the feed, so the cut
@@ -624,11 +624,11 @@ Partial Module modPrint
 
                 ' The whole slip is built as one string and sent with a single write between starting
                 ' and ending the page.
-                lngReturn = RawPrinterHelper.WritePrinter(lngFileNum, strPrintBuffer, Len(strPrintBuffer), lngOkBytesWritten)
+                lngReturn = RawPrinterHelper.WritePrinter(hPrinter, strPrintBuffer, Len(strPrintBuffer), lngOkBytesWritten)
             Finally
-                lngReturn = RawPrinterHelper.EndPagePrinter(lngFileNum)
-                lngReturn = RawPrinterHelper.EndDocPrinter(lngFileNum)
-                lngReturn = RawPrinterHelper.ClosePrinter(lngFileNum)
+                lngReturn = RawPrinterHelper.EndPagePrinter(hPrinter)
+                lngReturn = RawPrinterHelper.EndDocPrinter(hPrinter)
+                lngReturn = RawPrinterHelper.ClosePrinter(hPrinter)
             End Try
             ' Bonnummer +1
             INI_WriteValueToSettFile("GLOBAL", "Bonnummer", strBonNumberTitle)

@@ -37,11 +37,9 @@ Partial Public Module modPrint
 
         Dim iBedienerNr As Integer
 
-        Dim lpcNewlineChar As String = ""
-        Dim iSection As Integer = 0
-        Dim iPageType As Integer = 0
-        Dim iPersonalNumber As Integer = 1
-        Dim iGuestCount As Integer = 0
+        Dim strBedienerName As String = ""
+        Dim iEbeneID As Integer = 0
+        Dim iKassenID As Integer = 1
 
         Dim strBonTitel As String = ""
         Dim strTitel As String = "Storno-Bestellung"
@@ -51,7 +49,7 @@ Partial Public Module modPrint
         If strTischNr = "" Then Exit Sub
 
         '-- Bon-Titel
-        strBonTitel = BonTitleText(strTischNr, iPageType, 1)
+        strBonTitel = BonTitleText(strTischNr, iEbeneID, 1)
         '-- Bediener des Tisches; ohne Eintrag 0
         Try
             Dim con As OleDb.OleDbConnection = DBHelper.GetConnection()
@@ -67,9 +65,9 @@ Partial Public Module modPrint
         End Try
         '-- Bedienername
         If INI_ReadValueFromSettFile("GLOBAL", "BedienerName", "") = "1" Then
-            lpcNewlineChar = setPersonalName(iBedienerNr, 1, 1, CStr(iPersonalNumber))
+            strBedienerName = setPersonalName(iBedienerNr, 1, 1, CStr(iKassenID))
         Else
-            lpcNewlineChar = CStr(iBedienerNr)
+            strBedienerName = CStr(iBedienerNr)
         End If
 
         '-- aktuelle Printer
@@ -157,7 +155,6 @@ Partial Public Module modPrint
 
         Dim strLinie1 As String = New String("-", iAnzahl)
         Dim strLinie2 As String = New String("=", iAnzahl)
-        Dim strTrennLinie As String = New String(" ", 30)
 
         Dim iBonHeaderFont As Integer = 0
         Dim iBonInhaltFont As Integer = 0
@@ -213,7 +210,7 @@ Partial Public Module modPrint
         '-- die eigentliche Druckvariable
         Dim prtBon As Long
         '-- Funktionsergebnis beim Öffnen der Druckverbindung
-        Dim bolPrintOK As Long
+        Dim lngReturn As Long
 
         '-- Variablen für den Druck
         Dim dwRetval As Long
@@ -222,11 +219,11 @@ Partial Public Module modPrint
         Dim di As DOCINFO
 
         '-- Verbindung mit Drucker aufmachen
-        bolPrintOK = RawPrinterHelper.OpenPrinter(Printer, prtBon, 0)
+        lngReturn = RawPrinterHelper.OpenPrinter(Printer, prtBon, 0)
 
         ' OpenPrinter returns 0 when the printer cannot be opened. In that case the sub stops and
         ' nothing is spooled.
-        If bolPrintOK = 0 Then Exit Sub
+        If lngReturn = 0 Then Exit Sub
 
         '-- drucken der ESC-Sequenzen
         di.pDocName = "AAAAAA"
@@ -268,7 +265,7 @@ Partial Public Module modPrint
         PrintText = PrintText & ConvertToZeichen("Datum:") & " " & DateTime.Now.ToString("dd.MM.yyyy HH:mm:ss") & changeChar(Linefeed)
         '-- links ausgeben
         PrintText = PrintText & Chr(27) & "a" & Chr(0)
-        PrintText = PrintText & ConvertToZeichen("Bediener:") & ConvertToZeichen(lpcNewlineChar) & changeChar(Linefeed)
+        PrintText = PrintText & ConvertToZeichen("Bediener:") & ConvertToZeichen(strBedienerName) & changeChar(Linefeed)
         ' This resets to normal print mode after the date and server lines.
         PrintText = PrintText & Chr(27) & "!" & Chr(&H0)
         PrintText = PrintText & Chr(27) & "d" & Chr(1)
@@ -303,12 +300,12 @@ Partial Public Module modPrint
         PrintText = PrintText & changeChar(CutCommand)
 
         '-- als Byte-Array den Drucker ansprechen
-        bolPrintOK = RawPrinterHelper.WritePrinter(prtBon, PrintText, Len(PrintText), dwBytesWritten)
+        lngReturn = RawPrinterHelper.WritePrinter(prtBon, PrintText, Len(PrintText), dwBytesWritten)
 
-        bolPrintOK = RawPrinterHelper.EndPagePrinter(prtBon)
-        bolPrintOK = RawPrinterHelper.EndDocPrinter(prtBon)
+        lngReturn = RawPrinterHelper.EndPagePrinter(prtBon)
+        lngReturn = RawPrinterHelper.EndDocPrinter(prtBon)
 
-        bolPrintOK = RawPrinterHelper.ClosePrinter(prtBon)
+        lngReturn = RawPrinterHelper.ClosePrinter(prtBon)
 
     End Sub
 

@@ -32,11 +32,8 @@ Partial Public Module modPrint
         Dim outputText As String = ""
         Dim strLine As String = ""
         Dim intTischSettMode As Integer = 0
-        Dim w As String = ""
-        Dim strWitte As String
-        Dim dblWitteTax As Double
-        Dim dblWitteRabatt As Double
-        Dim intWitteEbene As Integer = 0
+        Dim strTischTitel As String
+        Dim intEbeneID As Integer = 0
         Dim intZutatCount As Integer = 0
         Dim dblZutatTax As Double
         Dim strZutatName As String = ""
@@ -53,14 +50,8 @@ Partial Public Module modPrint
         Dim strPayButtonLength As String = ""
         Dim strPayText As String = ""
         Dim strPayValue As String = ""
-        Dim strMove1 As String = ""
-        Dim strMove2 As String = ""
-        Dim strMove3 As String = ""
-        Dim strMove4 As String = ""
-        Dim strMove5 As String = ""
-        Dim strMove6 As String = ""
-        Dim strMove7 As String()
-        Dim strMove8 As String()
+        Dim strZutaten As String()
+        Dim strBeilagen As String()
         Dim strBonNrText As String = ""
         ' This is the stored receipt number plus one. It is written back only at the very end.
         ' Returning early because there are no items or the printer does not open leaves the
@@ -93,10 +84,10 @@ Partial Public Module modPrint
         If strTischNr = "" Then Exit Sub
         Dim indx As Integer = 0
         Dim personName As String = ""
-        Dim strPerson As Integer
+        Dim intPersonalID As Integer
         Dim command As OleDbCommand
         Dim reader As OleDbDataReader
-        Dim strKID As String
+        Dim strKassenID As String
         Dim dblKRabatt As Double
 
         Try
@@ -108,10 +99,10 @@ Partial Public Module modPrint
             ' and the cash register ID stays unset.
             Do While reader.Read
                 intTischSettMode = IIf(IsDBNull(reader("settMode")), 0, reader("settMode"))
-                intWitteEbene = IIf(IsDBNull(reader("EbeneID")), 0, reader("EbeneID"))
+                intEbeneID = IIf(IsDBNull(reader("EbeneID")), 0, reader("EbeneID"))
                 dblKRabatt = IIf(IsDBNull(reader("KundenRabatt")), 0, reader("KundenRabatt"))
-                strPerson = IIf(IsDBNull(reader("PersonalID")), 0, reader("PersonalID"))
-                strKID = IIf(IsDBNull(reader("KassenID")), "0", reader("KassenID"))
+                intPersonalID = IIf(IsDBNull(reader("PersonalID")), 0, reader("PersonalID"))
+                strKassenID = IIf(IsDBNull(reader("KassenID")), "0", reader("KassenID"))
                 indx += 1
             Loop
 
@@ -125,22 +116,21 @@ Partial Public Module modPrint
         reader = Nothing
 
         ' Every ticket in this job carries this title built from the table and its level.
-        strWitte = BonTitleText(strTischNr, intWitteEbene, 1)
-        w = strWitte
+        strTischTitel = BonTitleText(strTischNr, intEbeneID, 1)
 
         ' With BedienerName set to "1" the server's name is printed. Otherwise the numeric
         ' PersonalID is printed as text.
         If INI_ReadValueFromSettFile("GLOBAL", "BedienerName", "") = "1" Then
-            personName = setPersonalName(strPerson, 1, 1, strKID)
+            personName = setPersonalName(intPersonalID, 1, 1, strKassenID)
         Else
-            personName = strPerson
+            personName = intPersonalID
         End If
 
 
         ' The ListView serves as an in-memory table. Column 1 holds the PLU, or "ZT"/"BL" for
         ' extra and side-dish rows, column 2 the printed name, column 3 the quantity and column 4
         ' the price. Extra and side-dish rows have an empty ID.
-        Dim strArtikelListe As New ListView
+        Dim lvArtikelListe As New ListView
 
         Dim Query = ""
         ' tpNewVol is the quantity not yet printed, so ordered 5 and already printed 2 gives 3.
@@ -148,14 +138,14 @@ Partial Public Module modPrint
         ' order of entry.
         Query = "SELECT [ID], tpPLU, tpProdName, (tpProdVol - tpBestellTalonPrint) as tpNewVol, tpProdPrice, tpProdTax, tpZutaten, tpBeilage FROM TBL_TEMP WHERE tpBonID = ? AND tpPLU <> 'GSA' AND tpMode = ? AND (tpProdVol - tpBestellTalonPrint) > 0 ORDER BY [ID] ASC"
         Try
-            strArtikelListe.Clear()
-            strArtikelListe.View = View.Details
-            strArtikelListe.Columns.Add("ID", 50, HorizontalAlignment.Left)
-            strArtikelListe.Columns.Add("PLU", 50, HorizontalAlignment.Left)
-            strArtikelListe.Columns.Add("Name", 100, HorizontalAlignment.Left)
-            strArtikelListe.Columns.Add("Menge", 50, HorizontalAlignment.Left)
-            strArtikelListe.Columns.Add("Preis", 100, HorizontalAlignment.Left)
-            strArtikelListe.Columns.Add("MwSt.", 50, HorizontalAlignment.Left)
+            lvArtikelListe.Clear()
+            lvArtikelListe.View = View.Details
+            lvArtikelListe.Columns.Add("ID", 50, HorizontalAlignment.Left)
+            lvArtikelListe.Columns.Add("PLU", 50, HorizontalAlignment.Left)
+            lvArtikelListe.Columns.Add("Name", 100, HorizontalAlignment.Left)
+            lvArtikelListe.Columns.Add("Menge", 50, HorizontalAlignment.Left)
+            lvArtikelListe.Columns.Add("Preis", 100, HorizontalAlignment.Left)
+            lvArtikelListe.Columns.Add("MwSt.", 50, HorizontalAlignment.Left)
 
             command = New OleDbCommand(Query, connection)
             command.Parameters.AddWithValue("@tpBonID", CInt(strTischNr))
@@ -176,7 +166,7 @@ Partial Public Module modPrint
                     indx = 1
                     Do While indx <= theVol
 
-                        Dim itmAL As ListViewItem = strArtikelListe.Items.Add(reader("ID").ToString())
+                        Dim itmAL As ListViewItem = lvArtikelListe.Items.Add(reader("ID").ToString())
                         itmAL.SubItems.Add(reader("tpPLU").ToString())
                         itmAL.SubItems.Add(reader("tpProdName").ToString())
                         itmAL.SubItems.Add("1")
@@ -185,15 +175,15 @@ Partial Public Module modPrint
 
                         If reader("tpZutaten").ToString() <> "" Then
                             'get all ZT of this articles
-                            strMove7 = Split(reader("tpZutaten").ToString(), ",")
-                            For intZutatCount = 0 To UBound(strMove7)
+                            strZutaten = Split(reader("tpZutaten").ToString(), ",")
+                            For intZutatCount = 0 To UBound(strZutaten)
 
-                                Dim itmZT As ListViewItem = strArtikelListe.Items.Add("")
+                                Dim itmZT As ListViewItem = lvArtikelListe.Items.Add("")
                                 itmZT.SubItems.Add("ZT")
                                 ' Each comma-separated entry is trimmed and split into its first
                                 ' character and the rest before lookup. " A12" becomes "A" and
                                 ' "12".
-                                itmZT.SubItems.Add(ZutatenFromID(Left(Trim(strMove7(intZutatCount)), 1), Mid(Trim(strMove7(intZutatCount)), 2)))
+                                itmZT.SubItems.Add(ZutatenFromID(Left(Trim(strZutaten(intZutatCount)), 1), Mid(Trim(strZutaten(intZutatCount)), 2)))
                                 itmZT.SubItems.Add("")
                                 itmZT.SubItems.Add("")
                                 itmZT.SubItems.Add("")
@@ -202,12 +192,12 @@ Partial Public Module modPrint
 
                         If reader("tpBeilage").ToString() <> "" Then
                             'get all BL of this articles
-                            strMove8 = Split(reader("tpBeilage").ToString(), "##")
-                            For intZutatCount = 0 To UBound(strMove8)
+                            strBeilagen = Split(reader("tpBeilage").ToString(), "##")
+                            For intZutatCount = 0 To UBound(strBeilagen)
 
-                                Dim itmBL As ListViewItem = strArtikelListe.Items.Add("")
+                                Dim itmBL As ListViewItem = lvArtikelListe.Items.Add("")
                                 itmBL.SubItems.Add("BL")
-                                itmBL.SubItems.Add("BL: " & strMove8(intZutatCount))
+                                itmBL.SubItems.Add("BL: " & strBeilagen(intZutatCount))
                                 itmBL.SubItems.Add("")
                                 itmBL.SubItems.Add("")
                                 itmBL.SubItems.Add("")
@@ -218,7 +208,7 @@ Partial Public Module modPrint
                     Loop
                 Else
                     'Artikel
-                    Dim itmAL As ListViewItem = strArtikelListe.Items.Add(reader("ID").ToString())
+                    Dim itmAL As ListViewItem = lvArtikelListe.Items.Add(reader("ID").ToString())
                     itmAL.SubItems.Add(reader("tpPLU").ToString())
                     itmAL.SubItems.Add(reader("tpProdName").ToString())
                     itmAL.SubItems.Add(reader("tpNewVol").ToString())
@@ -228,12 +218,12 @@ Partial Public Module modPrint
                     'Zutaten
                     If reader("tpZutaten").ToString() <> "" Then
                         'get all ZT of this articles
-                        strMove7 = Split(reader("tpZutaten").ToString(), ",")
-                        For intZutatCount = 0 To UBound(strMove7)
+                        strZutaten = Split(reader("tpZutaten").ToString(), ",")
+                        For intZutatCount = 0 To UBound(strZutaten)
 
-                            Dim itmZT As ListViewItem = strArtikelListe.Items.Add("")
+                            Dim itmZT As ListViewItem = lvArtikelListe.Items.Add("")
                             itmZT.SubItems.Add("ZT")
-                            itmZT.SubItems.Add(ZutatenFromID(Left(Trim(strMove7(intZutatCount)), 1), Mid(Trim(strMove7(intZutatCount)), 2)))
+                            itmZT.SubItems.Add(ZutatenFromID(Left(Trim(strZutaten(intZutatCount)), 1), Mid(Trim(strZutaten(intZutatCount)), 2)))
                             itmZT.SubItems.Add("")
                             itmZT.SubItems.Add("")
                             itmZT.SubItems.Add("")
@@ -244,12 +234,12 @@ Partial Public Module modPrint
                     'Beilang
                     If reader("tpBeilage").ToString() <> "" Then
                         'get all BL of this articles
-                        strMove8 = Split(reader("tpBeilage").ToString(), "##")
-                        For intZutatCount = 0 To UBound(strMove8)
+                        strBeilagen = Split(reader("tpBeilage").ToString(), "##")
+                        For intZutatCount = 0 To UBound(strBeilagen)
 
-                            Dim itmBL As ListViewItem = strArtikelListe.Items.Add("")
+                            Dim itmBL As ListViewItem = lvArtikelListe.Items.Add("")
                             itmBL.SubItems.Add("BL")
-                            itmBL.SubItems.Add("BL: " & strMove8(intZutatCount))
+                            itmBL.SubItems.Add("BL: " & strBeilagen(intZutatCount))
                             itmBL.SubItems.Add("")
                             itmBL.SubItems.Add("")
                             itmBL.SubItems.Add("")
@@ -268,7 +258,7 @@ Partial Public Module modPrint
 
         ' Nothing new to print, so the printer is never opened and the receipt number does not
         ' advance.
-        If strArtikelListe.Items.Count < 1 Then Return
+        If lvArtikelListe.Items.Count < 1 Then Return
 
         ' The INI value stored under strPrinter picks the printer profile, 1 to 5. Any other value
         ' leaves every setting at its empty or zero default.
@@ -427,9 +417,9 @@ Partial Public Module modPrint
 
         ' All tickets go into one ESC/POS string that is sent in a single write. A row whose PLU
         ' column reads "ZT" or "BL" belongs to the article row above it.
-        For indx = 0 To strArtikelListe.Items.Count - 1
+        For indx = 0 To lvArtikelListe.Items.Count - 1
             ' Articles whose PLU is KRT get no ticket.
-            If strArtikelListe.Items(indx).SubItems(1).Text <> "KRT" Then
+            If lvArtikelListe.Items(indx).SubItems(1).Text <> "KRT" Then
                 ' The suffix after the receipt number comes from intZutatCount. It goes up for
                 ' every row that is not KRT, extra and side-dish rows included. So it advances by
                 ' one plus the count of the previous ticket's extras and side dishes.
@@ -438,7 +428,7 @@ Partial Public Module modPrint
                 ' starts. The last ticket's footer is added after the loop, so both footer blocks
                 ' must stay identical.
                 If strEndTalon <> "" Then
-                    If strArtikelListe.Items(indx).SubItems(1).Text <> "ZT" And strArtikelListe.Items(indx).SubItems(1).Text <> "BL" Then
+                    If lvArtikelListe.Items(indx).SubItems(1).Text <> "ZT" And lvArtikelListe.Items(indx).SubItems(1).Text <> "BL" Then
                         strEndTalon = strEndTalon & Chr(27) & "!" & Chr(0)
                         strEndTalon = strEndTalon & grenzeLang & changeChar(strLinefeed)
                         strEndTalon = strEndTalon & Chr(27) & "!" & changeChar(strFont)
@@ -452,7 +442,7 @@ Partial Public Module modPrint
                     End If
                 End If
 
-                If strArtikelListe.Items(indx).SubItems(1).Text <> "ZT" And strArtikelListe.Items(indx).SubItems(1).Text <> "BL" Then
+                If lvArtikelListe.Items(indx).SubItems(1).Text <> "ZT" And lvArtikelListe.Items(indx).SubItems(1).Text <> "BL" Then
                     strEndTalon = strEndTalon & changeChar(strInitializes)
                     ' ESC = 1 selects the printer as the target device. ESC a 0 sets left
                     ' alignment for the title.
@@ -465,24 +455,24 @@ Partial Public Module modPrint
                     strEndTalon = strEndTalon & Chr(27) & "!" & (Chr(intBonInhaltFont))
                     strEndTalon = strEndTalon & Chr(27) & "!" & Chr(0)
                     strEndTalon = strEndTalon & Chr(27) & "!" & changeChar(strFont)
-                    strEndTalon = strEndTalon & ConvertToZeichen(w) & changeChar(strLinefeed)
+                    strEndTalon = strEndTalon & ConvertToZeichen(strTischTitel) & changeChar(strLinefeed)
                     strEndTalon = strEndTalon & Chr(27) & "!" & Chr(0)
                     strEndTalon = strEndTalon & Chr(27) & "d" & Chr(1)
                     strEndTalon = strEndTalon & grenzeLang & changeChar(strLinefeed)
                     strEndTalon = strEndTalon & Chr(27) & "!" & changeChar(strFont)
                     ' The name, four spaces, the price as stored and the small currency unit all
                     ' go on one line.
-                    strEndTalon = strEndTalon & ConvertToZeichen(strArtikelListe.Items(indx).SubItems(2).Text) & "    " & strArtikelListe.Items(indx).SubItems(4).Text & " " & ConvertToZeichen(curSmCurrency) & changeChar(strLinefeed)
+                    strEndTalon = strEndTalon & ConvertToZeichen(lvArtikelListe.Items(indx).SubItems(2).Text) & "    " & lvArtikelListe.Items(indx).SubItems(4).Text & " " & ConvertToZeichen(curSmCurrency) & changeChar(strLinefeed)
                 End If
 
                 ' Extras are printed only when ZutatenTalonPrint is 1, and side dishes only when
                 ' BeilagenTalonPrint is 1. Either way they still count toward the ticket suffix.
-                If strArtikelListe.Items(indx).SubItems(1).Text = "ZT" And intZutatenTalonPrint = 1 Then
-                    strEndTalon = strEndTalon & "    " & ConvertToZeichen(strArtikelListe.Items(indx).SubItems(2).Text) & changeChar(strLinefeed)
+                If lvArtikelListe.Items(indx).SubItems(1).Text = "ZT" And intZutatenTalonPrint = 1 Then
+                    strEndTalon = strEndTalon & "    " & ConvertToZeichen(lvArtikelListe.Items(indx).SubItems(2).Text) & changeChar(strLinefeed)
                 End If
 
-                If strArtikelListe.Items(indx).SubItems(1).Text = "BL" And intBeilagenTalonPrint = 1 Then
-                    strEndTalon = strEndTalon & "    " & ConvertToZeichen(strArtikelListe.Items(indx).SubItems(2).Text) & changeChar(strLinefeed)
+                If lvArtikelListe.Items(indx).SubItems(1).Text = "BL" And intBeilagenTalonPrint = 1 Then
+                    strEndTalon = strEndTalon & "    " & ConvertToZeichen(lvArtikelListe.Items(indx).SubItems(2).Text) & changeChar(strLinefeed)
                 End If
 
             End If

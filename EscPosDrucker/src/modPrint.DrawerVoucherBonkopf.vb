@@ -12,14 +12,14 @@ Partial Public Module modPrint
 
         Dim sPort2 As String = ""
         Dim sInit2 As String = ""
-        Dim sCut2 As String = ""
+        Dim sCashDraw2 As String = ""
         Dim iPrinter2 As Integer = 0
 
         Try
 
             sPort2 = INI_ReadValueFromSettFile("DRUCKER", "CashDrawComp", "")
             sInit2 = INI_ReadValueFromSettFile("DRUCKER", "Initializes", "")
-            sCut2 = INI_ReadValueFromSettFile("DRUCKER", "CashDraw", "")
+            sCashDraw2 = INI_ReadValueFromSettFile("DRUCKER", "CashDraw", "")
 
             Dim Text As String
 
@@ -29,9 +29,9 @@ Partial Public Module modPrint
             Text &= ChangeChar(sInit2)
             ' ESC = 1 selects the printer as the active device so that the bytes that follow are
             ' acted on.
-            Text += Chr(Int(27)) & "=" & Chr(Int(1))
+            Text += Chr(27) & "=" & Chr(1)
 
-            Text &= ChangeChar(sCut2)
+            Text &= ChangeChar(sCashDraw2)
 
 
             Using port As IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(sPort2)
@@ -48,7 +48,7 @@ Partial Public Module modPrint
     ''' </summary>
     Public Sub getGSBonPrint(ByVal BonNr As String, ByVal BonCode As String, ByVal sKundenText As String, ByVal zText As String, ByVal zVon As String, ByVal zBis As String, ByVal zPrice As String, ByVal sCopy As Integer)
 
-        Dim sPort2 As String = ""
+        Dim sPrinter2 As String = ""
         Dim sInit2 As String = ""
         Dim sCut2 As String = ""
         Dim sCash2 As String = ""
@@ -68,8 +68,6 @@ Partial Public Module modPrint
         Dim vPaper As Integer = 0
         Dim ausgabe2 As String = ""
 
-        Dim tICHZ As String(,) = New String(11, 3) {}
-        Dim tICHK As String(,) = New String(0, 5) {}
         Dim nSumMwSt As Double = 0
 
         Dim nSumNetto As String = ""
@@ -83,7 +81,7 @@ Partial Public Module modPrint
         Dim FileRechnungPrint As String = INI_ReadValueFromSettFile("DRUCKER", "RechnungPrint", "")
         Select Case FileRechnungPrint
             Case "1"
-                sPort2 = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinter2 = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sInit2 = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCut2 = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 sCash2 = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
@@ -99,7 +97,7 @@ Partial Public Module modPrint
                 iLogoUnten2 = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2"
-                sPort2 = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinter2 = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sInit2 = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCut2 = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sCash2 = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
@@ -113,7 +111,7 @@ Partial Public Module modPrint
                 iLogoUnten2 = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3"
-                sPort2 = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinter2 = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sInit2 = INI_ReadValueFromSettFile("DRUCKER", "TPInitializes", "")
                 sCut2 = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sCash2 = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
@@ -191,7 +189,7 @@ Partial Public Module modPrint
 
         ' A zero return means the printer could not be opened. In that case nothing is printed and
         ' no error is raised.
-        lPrint = RawPrinterHelper.OpenPrinter(sPort2, hprinter, 0)
+        lPrint = RawPrinterHelper.OpenPrinter(sPrinter2, hprinter, 0)
         If lPrint <> 0 Then
 
             printDocInfo.pDocName = "AAAAAA"
@@ -200,75 +198,71 @@ Partial Public Module modPrint
             lDocument = RawPrinterHelper.StartDocPrinter(hprinter, 1, printDocInfo)
             RawPrinterHelper.StartPagePrinter(hprinter)
 
-            Dim sWGcode As String = ""
-
             Dim Text As String
 
             Text = ""
 
 
             Text &= ChangeChar(sInit2)
-            Text += Chr(Int(27)) & "=" & Chr(Int(1))
+            Text += Chr(27) & "=" & Chr(1)
 
             ' FS p prints a stored logo by its number and mode. It is only sent for numbers above
             ' 0, so 0 turns the logo off.
             If iLogoVorne2 > 0 Then
-                Text += ChrW(Int(28)) & Chr(Int(112)) & Chr(Int(iLogoVorne2)) & Chr(Int(iLogoModusVorne2))
+                Text += ChrW(28) & Chr(112) & Chr(iLogoVorne2) & Chr(iLogoModusVorne2)
             End If
 
-            Text += Chr(Int(27)) & "a" & Chr(Int(Position))
+            Text += Chr(27) & "a" & Chr(Position)
             ' ESC ! sets the print mode from the header font setting. ESC ! 0 further down resets
             ' it to normal before the next section.
-            Text += Chr(Int(27)) & "!" & Chr(Int(iKopfFont))
+            Text += Chr(27) & "!" & Chr(iKopfFont)
 
             Text = Text & ConvertToZeichen(LTrim(sHeader)) & ChangeChar(LineFeed2)
 
-            Text += Chr(Int(27)) & "!" & Chr(Int(0))
+            Text += Chr(27) & "!" & Chr(0)
 
             ' Reprints are marked with a centered, double-width KOPIE line.
             If sCopy = 1 Then
-                Text += Chr(Int(27)) & "a" & Chr(Int(1))
-                Text += Chr(Int(27)) & "d" & Chr(Int(1))
-                Text += Chr(Int(27)) & "!" & Chr(Int(0))
+                Text += Chr(27) & "a" & Chr(1)
+                Text += Chr(27) & "d" & Chr(1)
+                Text += Chr(27) & "!" & Chr(0)
                 ' In ESC ! the value 32 sets double width.
-                Text += Chr(Int(27)) & "!" & Chr(Int(32))
+                Text += Chr(27) & "!" & Chr(32)
                 Text = Text & " *** KOPIE *** " & ChangeChar(LineFeed2)
-                Text += Chr(Int(27)) & "d" & Chr(Int(1))
-                Text += Chr(Int(27)) & "!" & Chr(Int(0))
+                Text += Chr(27) & "d" & Chr(1)
+                Text += Chr(27) & "!" & Chr(0)
             End If
 
-            Text += Chr(Int(27)) & "a" & Chr(Int(0))
-            Text += Chr(Int(27)) & "!" & Chr(Int(32))
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
+            Text += Chr(27) & "a" & Chr(0)
+            Text += Chr(27) & "!" & Chr(32)
+            Text += Chr(27) & "d" & Chr(1)
 
 
             Text = Text & " Gutschein: " & BonNr & ChangeChar(LineFeed2)
-            Text += Chr(Int(27)) & "!" & Chr(Int(0))
+            Text += Chr(27) & "!" & Chr(0)
 
             Text = Text & vLine & ChangeChar(LineFeed2)
-            Text += Chr(Int(27)) & "a" & Chr(Int(0))
-            Text += Chr(Int(27)) & "!" & Chr(Int(iInhaltFont))
+            Text += Chr(27) & "a" & Chr(0)
+            Text += Chr(27) & "!" & Chr(iInhaltFont)
 
-            Text += Chr(Int(27)) & "a" & Chr(Int(1))
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
-            Text += Chr(Int(27)) & "!" & Chr(Int(0))
-            Text += Chr(Int(27)) & "!" & Chr(Int(32))
+            Text += Chr(27) & "a" & Chr(1)
+            Text += Chr(27) & "d" & Chr(1)
+            Text += Chr(27) & "!" & Chr(0)
+            Text += Chr(27) & "!" & Chr(32)
             ' CDbl and Format use the current culture. For example, 1234.5 prints as 1,234.50
             ' under en-US and as 1.234,50 under de-DE. A non-numeric price throws here after the
             ' print job has been started.
             Text = Text & " Wert: " & Format(CDbl(zPrice), "#,##0.00;") & " " & ConvertToZeichen(smCurrency) & ChangeChar(LineFeed2)
 
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
+            Text += Chr(27) & "d" & Chr(1)
 
-            sWGcode = BonCode
-
-            Text += Chr(Int(27)) & "!" & Chr(Int(0))
+            Text += Chr(27) & "!" & Chr(0)
 
             If Not zText = "" Then
                 Text = Text & vLine2 & ChangeChar(LineFeed2)
 
                 Text = Text & ConvertToZeichen(zText) & ChangeChar(LineFeed2)
-                Text += Chr(Int(27)) & "!" & Chr(Int(0))
+                Text += Chr(27) & "!" & Chr(0)
 
                 Text = Text & vLine2 & ChangeChar(LineFeed2)
             End If
@@ -276,7 +270,7 @@ Partial Public Module modPrint
             If Not sKundenText = "" Then
                 Text = Text & vLine & ChangeChar(LineFeed2)
                 Text = Text & ConvertToZeichen(sKundenText) & ChangeChar(LineFeed2)
-                Text += Chr(Int(27)) & "!" & Chr(Int(0))
+                Text += Chr(27) & "!" & Chr(0)
                 Text = Text & vLine2 & ChangeChar(LineFeed2)
             End If
 
@@ -288,32 +282,32 @@ Partial Public Module modPrint
                 If Not zBis = "" Then Text += (ConvertToZeichen(" bis " & zBis))
                 Text &= ChangeChar(LineFeed2)
 
-                Text += Chr(Int(27)) & "!" & Chr(Int(0))
+                Text += Chr(27) & "!" & Chr(0)
                 Text = Text & vLine2 & ChangeChar(LineFeed2)
             End If
 
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
+            Text += Chr(27) & "d" & Chr(1)
+            Text += Chr(27) & "d" & Chr(1)
             Text = Text & vLine & ChangeChar(LineFeed2)
-            Text += Chr(Int(27)) & "a" & Chr(Int(1))
+            Text += Chr(27) & "a" & Chr(1)
 
             ' Barcode setup: height 120 dots, HRI font A, module width 3, and HRI text printed
             ' below the bars.
-            Text += Chr(Int(29)) & Chr(Int(104)) & Chr(Int(120))
-            Text += Chr(Int(29)) & Chr(Int(102)) & Chr(Int(0))
-            Text += Chr(Int(29)) & Chr(Int(119)) & Chr(Int(3))
-            Text += Chr(Int(29)) & Chr(Int(72)) & Chr(Int(2))
+            Text += Chr(29) & Chr(104) & Chr(120)
+            Text += Chr(29) & Chr(102) & Chr(0)
+            Text += Chr(29) & Chr(119) & Chr(3)
+            Text += Chr(29) & Chr(72) & Chr(2)
             ' GS k with m = 2 selects EAN-13 in the NUL-terminated form. The code must therefore
             ' be 12 or 13 digits, and the Chr(0) after it ends the data.
-            Text += Chr(Int(29)) & Chr(Int(107)) & Chr(Int(2))
-            Text = Text & sWGcode & Chr(0)
+            Text += Chr(29) & Chr(107) & Chr(2)
+            Text = Text & BonCode & Chr(0)
 
-            Text += Chr(Int(27)) & "!" & Chr(Int(0))
-            Text += Chr(Int(27)) & "d" & Chr(Int(1))
-            Text += Chr(Int(27)) & "d" & Chr(Int(2))
+            Text += Chr(27) & "!" & Chr(0)
+            Text += Chr(27) & "d" & Chr(1)
+            Text += Chr(27) & "d" & Chr(2)
             Text = Text & ConvertToZeichen("Datum") & " " & DateTime.Now.ToString("dd.MM.yyyy HH:mm:ss") & ChangeChar(LineFeed2)
 
-            Text += Chr(Int(27)) & "d" & Chr(Int(2))
+            Text += Chr(27) & "d" & Chr(2)
             ' The cut command goes last, after the feeds, so the cut falls below the date line.
             Text &= ChangeChar(sCut2)
 

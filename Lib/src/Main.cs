@@ -114,7 +114,7 @@ namespace Lib
         [return: MarshalAs(UnmanagedType.I4)]
         public static int Test2([MarshalAs(UnmanagedType.BStr)] ref string strout)
         {
-            strout = JsonConvert.SerializeObject((object) new { Foo = "Bar", Guid = Guid.NewGuid().ToString() });
+            strout = JsonConvert.SerializeObject(new { Foo = "Bar", Guid = Guid.NewGuid().ToString() });
             return 2;
         }
 

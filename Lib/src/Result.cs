@@ -31,6 +31,6 @@ namespace Lib
         /// <summary>
         /// Example shape: {"Error":{"WormErrorCode":0,"ErrorText":"..."},"Data":null}.
         /// </summary>
-        public string AsJson() => JsonConvert.SerializeObject((object) this);
+        public string AsJson() => JsonConvert.SerializeObject(this);
     }
 }

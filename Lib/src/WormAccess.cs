@@ -351,7 +351,7 @@ namespace Lib
 		/// "X2" gives two uppercase hex digits per byte, for example {0x0A, 0xFF} becomes "0AFF".
 		/// An empty array gives an empty string.
 		/// </summary>
-		private static string ByteArrayToHexStringViaStringJoinArrayConvertAll(byte[] bytes)
+		private static string ByteArrayToHexString(byte[] bytes)
 		{
 			return string.Join(string.Empty, Array.ConvertAll(bytes, b => b.ToString("X2")));
 		}
@@ -380,22 +380,22 @@ namespace Lib
         /// </summary>
         public int ChangePuk(string puk, string newPuk, out int remainRetries)
 		{
-			byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(puk);
-			byte[] newPukAsStr = System.Text.Encoding.ASCII.GetBytes(newPuk);
+			byte[] pukBytes = System.Text.Encoding.ASCII.GetBytes(puk);
+			byte[] newPukBytes = System.Text.Encoding.ASCII.GetBytes(newPuk);
 
-			IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
-			Marshal.WriteInt32(remainRetries1, -1);
-			int result = worm_user_change_puk(worm_context, pukAsStr, pukAsStr.Length, newPukAsStr, newPukAsStr.Length, remainRetries1);
+			IntPtr remainRetriesPtr = Marshal.AllocHGlobal(sizeof(int));
+			Marshal.WriteInt32(remainRetriesPtr, -1);
+			int result = worm_user_change_puk(worm_context, pukBytes, pukBytes.Length, newPukBytes, newPukBytes.Length, remainRetriesPtr);
 			Logger.Info($"ChangePuk res: {result}");
 			if (result != 0) {
                 Logger.Info("ChangePuk Try read remainRetries");
-                if (remainRetries1 == IntPtr.Zero) {
+                if (remainRetriesPtr == IntPtr.Zero) {
                     Logger.Info("ChangePuk remainRetries null");
 					remainRetries = -1;
 				}
 				else {
                     Logger.Info("ChangePuk read remainRetries");
-                    remainRetries = Marshal.ReadInt32(remainRetries1);
+                    remainRetries = Marshal.ReadInt32(remainRetriesPtr);
 				}
                 Logger.Info("ChangePuk end read remainRetries");
             }
@@ -403,7 +403,7 @@ namespace Lib
 			{
 				remainRetries = -1;
 			}
-			Marshal.FreeHGlobal(remainRetries1);
+			Marshal.FreeHGlobal(remainRetriesPtr);
 			return result;
         }
 
@@ -412,17 +412,17 @@ namespace Lib
         /// </summary>
         public int ChangePin(string pin, string newPin, out int remainRetries)
         {
-            byte[] pinAsStr = System.Text.Encoding.ASCII.GetBytes(pin);
-            byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
+            byte[] pinBytes = System.Text.Encoding.ASCII.GetBytes(pin);
+            byte[] newPinBytes = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
-            Marshal.WriteInt32(remainRetries1, -1);
-            int result = worm_user_change_pin(worm_context, WormUserId.Admin, pinAsStr, pinAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
+            IntPtr remainRetriesPtr = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetriesPtr, -1);
+            int result = worm_user_change_pin(worm_context, WormUserId.Admin, pinBytes, pinBytes.Length, newPinBytes, newPinBytes.Length, remainRetriesPtr);
             Logger.Info($"ChangePin res: {result}");
             if (result != 0)
             {
                 Logger.Info("ChangePin Try read remainRetries");
-                if (remainRetries1 == IntPtr.Zero)
+                if (remainRetriesPtr == IntPtr.Zero)
                 {
                     Logger.Info("ChangePin remainRetries null");
                     remainRetries = -1;
@@ -430,7 +430,7 @@ namespace Lib
                 else
                 {
                     Logger.Info("ChangePin read remainRetries");
-                    remainRetries = Marshal.ReadInt32(remainRetries1);
+                    remainRetries = Marshal.ReadInt32(remainRetriesPtr);
                 }
                 Logger.Info("ChangePin end read remainRetries");
             }
@@ -438,7 +438,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
-            Marshal.FreeHGlobal(remainRetries1);
+            Marshal.FreeHGlobal(remainRetriesPtr);
             return result;
         }
 
@@ -447,17 +447,17 @@ namespace Lib
         /// </summary>
         public int AdminUnblock(string adminPuk, string newPin, out int remainRetries)
         {
-            byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(adminPuk);
-            byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
+            byte[] pukBytes = System.Text.Encoding.ASCII.GetBytes(adminPuk);
+            byte[] newPinBytes = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
-            Marshal.WriteInt32(remainRetries1, -1);
-            int result = worm_user_unblock(worm_context, WormUserId.Admin, pukAsStr, pukAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
+            IntPtr remainRetriesPtr = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetriesPtr, -1);
+            int result = worm_user_unblock(worm_context, WormUserId.Admin, pukBytes, pukBytes.Length, newPinBytes, newPinBytes.Length, remainRetriesPtr);
             Logger.Info($"AdminUnblock res: {result}");
             if (result != 0)
             {
                 Logger.Info("AdminUnblock Try read remainRetries");
-                if (remainRetries1 == IntPtr.Zero)
+                if (remainRetriesPtr == IntPtr.Zero)
                 {
                     Logger.Info("AdminUnblock remainRetries null");
                     remainRetries = -1;
@@ -465,7 +465,7 @@ namespace Lib
                 else
                 {
                     Logger.Info("AdminUnblock read remainRetries");
-                    remainRetries = Marshal.ReadInt32(remainRetries1);
+                    remainRetries = Marshal.ReadInt32(remainRetriesPtr);
                 }
                 Logger.Info("AdminUnblock end read remainRetries");
             }
@@ -473,7 +473,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
-            Marshal.FreeHGlobal(remainRetries1);
+            Marshal.FreeHGlobal(remainRetriesPtr);
             return result;
         }
 
@@ -483,17 +483,17 @@ namespace Lib
         /// </summary>
         public int UnblockTimeAdmin(string adminPuk, string newPin, out int remainRetries)
         {
-            byte[] pukAsStr = System.Text.Encoding.ASCII.GetBytes(adminPuk);
-            byte[] newPinAsStr = System.Text.Encoding.ASCII.GetBytes(newPin);
+            byte[] pukBytes = System.Text.Encoding.ASCII.GetBytes(adminPuk);
+            byte[] newPinBytes = System.Text.Encoding.ASCII.GetBytes(newPin);
 
-            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
-            Marshal.WriteInt32(remainRetries1, -1);
-            int result = worm_user_unblock(worm_context, WormUserId.TimeAdmin, pukAsStr, pukAsStr.Length, newPinAsStr, newPinAsStr.Length, remainRetries1);
+            IntPtr remainRetriesPtr = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetriesPtr, -1);
+            int result = worm_user_unblock(worm_context, WormUserId.TimeAdmin, pukBytes, pukBytes.Length, newPinBytes, newPinBytes.Length, remainRetriesPtr);
             Logger.Info($"UnblockTimeAdmin res: {result}");
             if (result != 0)
             {
                 Logger.Info("UnblockTimeAdmin Try read remainRetries");
-                if (remainRetries1 == IntPtr.Zero)
+                if (remainRetriesPtr == IntPtr.Zero)
                 {
                     Logger.Info("UnblockTimeAdmin remainRetries null");
                     remainRetries = -1;
@@ -501,7 +501,7 @@ namespace Lib
                 else
                 {
                     Logger.Info("UnblockTimeAdmin read remainRetries");
-                    remainRetries = Marshal.ReadInt32(remainRetries1);
+                    remainRetries = Marshal.ReadInt32(remainRetriesPtr);
                 }
                 Logger.Info("UnblockTimeAdmin end read remainRetries");
             }
@@ -509,7 +509,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
-            Marshal.FreeHGlobal(remainRetries1);
+            Marshal.FreeHGlobal(remainRetriesPtr);
             return result;
         }
 
@@ -586,14 +586,14 @@ namespace Lib
 		/// </summary>
 		public int Login2(WormUserId id, byte[] PIN, out int remainRetries)
 		{
-            IntPtr remainRetries1 = Marshal.AllocHGlobal(sizeof(int));
-            Marshal.WriteInt32(remainRetries1, -1);
-            int result = worm_user_login(worm_context, id, PIN, PIN.Length, remainRetries1);
+            IntPtr remainRetriesPtr = Marshal.AllocHGlobal(sizeof(int));
+            Marshal.WriteInt32(remainRetriesPtr, -1);
+            int result = worm_user_login(worm_context, id, PIN, PIN.Length, remainRetriesPtr);
             Logger.Info($"Login res: {result}");
             if (result != 0)
             {
                 Logger.Info("Login Try read remainRetries");
-                if (remainRetries1 == IntPtr.Zero)
+                if (remainRetriesPtr == IntPtr.Zero)
                 {
                     Logger.Info("Login remainRetries null");
                     remainRetries = -1;
@@ -601,7 +601,7 @@ namespace Lib
                 else
                 {
                     Logger.Info("Login read remainRetries");
-                    remainRetries = Marshal.ReadInt32(remainRetries1);
+                    remainRetries = Marshal.ReadInt32(remainRetriesPtr);
                 }
                 Logger.Info("Login end read remainRetries");
             }
@@ -609,7 +609,7 @@ namespace Lib
             {
                 remainRetries = -1;
             }
-            Marshal.FreeHGlobal(remainRetries1);
+            Marshal.FreeHGlobal(remainRetriesPtr);
             return result;
         }
 

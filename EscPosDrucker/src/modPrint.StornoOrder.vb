@@ -254,7 +254,7 @@ Partial Public Module modPrint
         '-- Tisch-Nr,in Grossbuchstaben
         PrintText = PrintText & Chr(27) & "!" & changeChar(TitleFont)
         ' The title line ends with a plain LF, not with the configured linefeed command.
-        PrintText = PrintText & ConvertToZeichen(strBonTitel) & Chr(10)
+        PrintText = PrintText & ConvertToZeichen(strBonTitel) & vbLf
         ' ESC ! 0 resets the print mode so the title style does not carry into the following
         ' lines. ESC d 1 then feeds one extra line.
         PrintText = PrintText & Chr(27) & "!" & Chr(&H0)
